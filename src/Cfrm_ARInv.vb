@@ -1,0 +1,868 @@
+Imports SAPbobsCOM
+Imports System.Xml.Serialization
+Imports System.Runtime.CompilerServices
+Imports Integration_AddonBase
+Imports Integration_Enums
+
+
+Public Class Cfrm_ARInv
+    Inherits SBO_Form
+
+    Public Sub New(ByRef ParentAddon As SBO_AddOn, Optional ByVal PoNums As String = "", Optional ByVal Docnm As String = "", Optional ByVal AppName As String = "")
+        MyBase.New(ParentAddon, enSBO_LoadFormTypes.sBO_FromXml, Docnm, "", PoNums, "")
+        Try
+            DocTypes = AppName
+            If m_SBO_Form Is Nothing Then Exit Sub
+            oDBDataSource = m_SBO_Form.DataSources.DBDataSources.Add("OINV")
+            oDBDataSource1 = m_SBO_Form.DataSources.DBDataSources.Add("INV1")
+            m_SBO_Form.Freeze(False)
+
+            oItemRef3 = m_SBO_Form.Items.Item("1")
+            ' Add a new button to the right of item 1, with the same size.
+
+            newbuttonitem = m_SBO_Form.Items.Add("EWAYU", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+
+            newbuttonitem.Top = oItemRef3.Top
+            ' For example, if item 1 is at Left 6 and Width 65, "Update EWB" is placed at 171.
+            newbuttonitem.Left = oItemRef3.Left + m_SBO_Form.Items.Item("1").Width + 100
+            newbuttonitem.Width = m_SBO_Form.Items.Item("1").Width
+            newbuttonitem.Height = m_SBO_Form.Items.Item("1").Height
+
+            ' Cast the new button item as a button, so that we can set the button's caption.
+            newobutton = newbuttonitem.Specific
+            newobutton.Caption = "Update EWB"
+
+            oItemRef3 = m_SBO_Form.Items.Item("1")
+            ' Add a second button further to the right of item 1, with the same size.
+
+            newbuttonitem1 = m_SBO_Form.Items.Add("EWAYC", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+
+            newbuttonitem1.Top = oItemRef3.Top
+            ' With the same sizes, "Cancel EWB" is placed at 256, which leaves a 20-unit gap after
+            ' "Update EWB" (171 + 65 = 236).
+            newbuttonitem1.Left = oItemRef3.Left + m_SBO_Form.Items.Item("1").Width + m_SBO_Form.Items.Item("1").Width + 120
+            newbuttonitem1.Width = m_SBO_Form.Items.Item("1").Width
+            newbuttonitem1.Height = m_SBO_Form.Items.Item("1").Height
+
+            ' Cast the new button item as a button, so that we can set the button's caption.
+            newobutton1 = newbuttonitem1.Specific
+            newobutton1.Caption = "Cancel EWB"
+            ' Both buttons start hidden. The activate and data-load handlers show one of them
+            ' later, depending on the total and the series.
+            If FormItem("EWAYU").Visible = True Then
+                FormItem("EWAYU").Visible = False
+            End If
+
+            If FormItem("EWAYC").Visible = True Then
+                FormItem("EWAYC").Visible = False
+            End If
+            m_SBO_Form.Freeze(False)
+        Catch ex As Exception
+            SBO_Application.StatusBar.SetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        End Try
+
+    End Sub
+
+    Function ValidateMatrix() As Boolean
+        Try
+            ValidateMatrix = True
+        Catch ex As Exception
+            SBO_Application.StatusBar.SetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+            ValidateMatrix = False
+        End Try
+    End Function
+
+    Public Overrides Sub HANDLE_FORM_EVENTS(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+        Try
+            If pVal.Before_Action = True Then
+
+                Select Case pVal.EventType
+                    Case SAPbouiCOM.BoEventTypes.et_FORM_ACTIVATE
+                    Case SAPbouiCOM.BoEventTypes.et_LOST_FOCUS
+
+                    Case SAPbouiCOM.BoEventTypes.et_KEY_DOWN
+                        If pVal.CharPressed = "27" Then
+                            Dim val As Integer
+                            val = SBO_Application.MessageBox("Do You Want Close This Form?", , "Ok", "Cancel")
+                            If val = 1 Then
+                                BubbleEvent = False
+                                ' Switching to OK mode first marks the form as unchanged, so Close
+                                ' does not stop for pending edits.
+                                m_SBO_Form.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+                                m_SBO_Form.Close()
+                            End If
+                            If val = 2 Then
+                                BubbleEvent = False
+                            End If
+                        End If
+
+                    Case SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD
+                    Case SAPbouiCOM.BoEventTypes.et_FORM_UNLOAD
+
+                    Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
+
+                        Select Case pVal.ItemUID
+                            Case "1"
+                                Dim oform1 As SAPbouiCOM.Form
+                                ' User-defined fields are read from the side form linked to the
+                                ' active form through UDFFormUID.
+                                oform1 = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
+
+                                Dim oEWBCombo As SAPbouiCOM.ComboBox
+                                oEWBCombo = oform1.Items.Item("U_ADFLG").Specific ''Auto Delivery Flag
+                                ' This runs for every press of button 1 in any mode, before the
+                                ' mode is checked.
+                                oEWBCombo.Select("Y", SAPbouiCOM.BoSearchKey.psk_Index)
+
+                                ' The flag is reset on every press so that a "Yes" given for an
+                                ' earlier document does not trigger generation for this one.
+                                EWBillFlag = "N"
+                                DocNumber = FormText("8").Value.Trim()
+                                Dim subsupty As String
+                                ' Only row 1 of matrix 38 is read.
+                                subsupty = FormCellEdit("38", "43", 1).Value
+                                If m_SBO_Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
+
+                                    ' The total is read as text with "INR" removed. Text that CDec
+                                    ' cannot parse raises an exception. The outer catch shows the
+                                    ' exception and leaves BubbleEvent unchanged.
+                                    Dim AMT As Decimal = CDec(FormText("29").Value.Replace("INR", "").Trim)
+                                    ' Only totals of 50000 or more ask for e-way bill generation.
+                                    ' A first-line column value of "13" skips the prompt.
+                                    If AMT >= 50000 And subsupty <> "13" Then
+                                        If ValidateMatrix() = True Then
+                                            Dim val As Integer
+                                            val = SBO_Application.MessageBox("Do You Want To Continue For E-Way Bill Generation,Continue", , "Yes", "No")
+                                            If val = 1 Then
+                                                EWBillFlag = "Y"
+                                            Else
+                                                ' Answering "No" cancels the add itself, not just
+                                                ' the e-way bill step.
+                                                BubbleEvent = False
+                                            End If
+                                        Else
+                                            BubbleEvent = False
+                                            Exit Sub
+                                        End If
+
+                                    End If
+                                ElseIf m_SBO_Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE Then
+                                ElseIf m_SBO_Form.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
+
+                                End If
+
+
+                            Case "EWAYU"
+
+                                Dim Subsuplytype As String
+                                Subsuplytype = FormCellEdit("38", "43", 1).Value
+
+
+                                DocNumber = FormText("8").Value.Trim
+                                Dim oform1 As SAPbouiCOM.Form
+                                oform1 = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
+                                Dim EWBNumber As SAPbouiCOM.EditText
+                                EWBNumber = oform1.Items.Item("U_WayBillNo").Specific
+                                Dim UpdateStatus As String = ""
+
+                                ' An update is only attempted when the invoice already holds a
+                                ' bill number.
+                                If EWBNumber.Value <> "" Then
+
+                                    UpdateStatus = UpdateEWaybillNo()
+                                    If UpdateStatus <> "" Then
+                                        SBO_Application.StatusBar.SetText("E-Waybill Updation Status:" + UpdateStatus, SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+
+                                    End If
+                                Else
+                                    SBO_Application.StatusBar.SetText("Already generated E-Waybill No is Empty:" + UpdateStatus, SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                                End If
+
+                            Case "EWAYC"
+
+                                Dim oform1 As SAPbouiCOM.Form
+                                oform1 = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
+                                Dim EWBNumber As SAPbouiCOM.EditText
+                                EWBNumber = oform1.Items.Item("U_WayBillNo").Specific
+                                Dim UpdateStatus As String = ""
+
+                                If EWBNumber.Value <> "" Then
+                                    Dim Subsuplytype As String
+                                    Subsuplytype = FormCellEdit("38", "43", 1).Value
+
+                                    rsdatediff = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                                    DocNumber = FormText("8").Value.Trim()
+                                    rsdatediff.DoQuery("select datediff(dd,CreateDate,getdate()) from OINV  where docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+
+                                    ' DATEDIFF(dd, ...) counts calendar-day boundaries, not
+                                    ' 24-hour spans. The check passes while the result is 0 or 1.
+                                    ' For example, an invoice created on day D can still be
+                                    ' cancelled on day D+1 at any hour, and is blocked from day
+                                    ' D+2.
+                                    If rsdatediff.Fields.Item(0).Value > 1 Then
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rsdatediff)
+                                        SBO_Application.StatusBar.SetText("E-Waybill Cancellation Process possible Within 24 hours Only", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                                        BubbleEvent = False : Exit Sub
+                                    End If
+                                    UpdateStatus = CancelEWaybillNo()
+                                    If UpdateStatus <> "" Then
+                                        SBO_Application.StatusBar.SetText("E-Waybill Cancel Status:" + UpdateStatus, SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+
+                                    End If
+                                Else
+                                    SBO_Application.StatusBar.SetText("Already generated E-Waybill No is Empty:" + UpdateStatus, SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                                End If
+                        End Select
+
+                End Select
+            Else
+                Select Case pVal.EventType
+                    Case SAPbouiCOM.BoEventTypes.et_FORM_ACTIVATE
+
+                        Dim subsupty As String
+                        subsupty = FormCellEdit("38", "43", 1).Value
+                        DocNumber = FormText("8").Value.Trim()
+
+                        If (m_SBO_Form.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Or m_SBO_Form.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE) Then
+
+                            If FormText("29").Value.Replace("INR", "").Trim <> "" Then
+                                ' The trimmed text is compared with a number, so VB converts it to
+                                ' a number at run time. Text that will not convert raises an
+                                ' exception.
+                                If FormText("29").Value.Replace("INR", "").Trim >= 50000 Then
+                                    Dim strDocSeries As String = FormCombo("81").Value.Trim
+                                    ' Series "4" shows only Cancel, other series show only Update,
+                                    ' and totals below 50000 hide both. An empty total leaves both
+                                    ' as they were. The same rules are repeated on data load and
+                                    ' must stay in step.
+                                    If FormCombo("81").Value.Trim = "4" Then ''Credit Note
+
+                                        If FormItem("EWAYC").Visible = False Then
+                                            FormItem("EWAYC").Visible = True
+                                        End If
+
+                                        If FormItem("EWAYU").Visible = True Then
+                                            FormItem("EWAYU").Visible = False
+                                        End If
+                                    Else
+                                        If FormItem("EWAYU").Visible = False Then
+                                            FormItem("EWAYU").Visible = True
+                                        End If
+                                        If FormItem("EWAYC").Visible = True Then
+                                            FormItem("EWAYC").Visible = False
+                                        End If
+                                    End If
+
+                                Else
+                                    If FormItem("EWAYU").Visible = True Then
+                                        FormItem("EWAYU").Visible = False
+                                    End If
+                                    If FormItem("EWAYC").Visible = True Then
+                                        FormItem("EWAYC").Visible = False
+                                    End If
+                                End If
+                            End If
+
+                        End If
+
+                    Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+
+                    Case SAPbouiCOM.BoEventTypes.et_FORM_UNLOAD
+
+                    Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
+
+                        Select Case pVal.ItemUID
+                            Case "1"
+
+                        End Select
+
+                    Case SAPbouiCOM.BoEventTypes.et_KEY_DOWN
+
+                End Select
+            End If
+        Catch ex As Exception
+            ' Any exception in the handler ends up here. BubbleEvent keeps whatever value it had,
+            ' so the event usually continues.
+            SBO_Application.MessageBox(ex.Message)
+        End Try
+    End Sub
+
+    Private Function newmethodUpdate() As String
+        Dim FinalResult As String = ""
+
+        If rs5.RecordCount > 0 Then
+            FinalResult = FinalResult & ("{") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""action"":""EWB_UPDVEH"",") & System.Environment.NewLine
+            ' bp_id comes from the setup row in rs and the bill number from rs5's current row.
+            ' Both recordsets must be live when this runs.
+            FinalResult = FinalResult & ("""bpId"":""" + rs.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""dist"":""ERP"",") & System.Environment.NewLine
+
+            FinalResult = FinalResult & ("""ewbs"":[") & System.Environment.NewLine
+            FinalResult = FinalResult & (" """ & rs5.Fields.Item("U_WayBillNo").Value.ToString + """") & System.Environment.NewLine
+            FinalResult = FinalResult & ("],") & System.Environment.NewLine
+
+
+            FinalResult = FinalResult & ("""frmPlace"":""" + rs5.Fields.Item("from_tdr_name").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""frmStateCd"":""" + rs5.Fields.Item("from_state_code").Value.ToString + """,") & System.Environment.NewLine
+
+            FinalResult = FinalResult & ("""transId"":"""",") & System.Environment.NewLine
+            ' The update always sends transport mode 1. Transporter name, document and distance
+            ' are sent empty; only the vehicle number and reason code come from the invoice.
+            FinalResult = FinalResult & ("""transMode"":1,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""dist"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""transName"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""transDocNo"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""transDocDt"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""vehicleNo"":""" + rs5.Fields.Item("vehicle_no").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""remDist"":"""",") & System.Environment.NewLine
+            ' U_URsnCode is selected by all three invoice queries, so the update payload can be
+            ' built from any of them.
+            FinalResult = FinalResult & ("""rsnCode"":""" + rs5.Fields.Item("U_URsnCode").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""rmrk"":""Update"",") & System.Environment.NewLine
+
+            FinalResult = FinalResult & ("""truckDriverNo"":""""") & System.Environment.NewLine
+            FinalResult = FinalResult & ("}") & System.Environment.NewLine
+        End If
+
+
+        Return FinalResult
+    End Function
+
+    Private Function NewMethodCancel() As String
+        Dim FinalResult As String = ""
+
+        If rs5.RecordCount > 0 Then
+            FinalResult = FinalResult & ("{") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""action"":""EWB_CANCEL"",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""bpId"":""" + rs.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""dist"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""ewbs"": [") & System.Environment.NewLine
+            FinalResult = FinalResult & (" """ & rs5.Fields.Item("U_WayBillNo").Value.ToString + """") & System.Environment.NewLine
+            FinalResult = FinalResult & ("],") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""frmPlace"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""frmStateCd"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""fromDate"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""ftp"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""rmrk"":""Cancel"",") & System.Environment.NewLine
+            ' U_RsnCode is selected only by the cancel query (a.U_RsnCode). Reached from any other
+            ' query, this line fails, so jsonresult("C") must only run after CancelEWaybillNo has
+            ' filled rs5.
+            FinalResult = FinalResult & ("""rsnCode"": """ + rs5.Fields.Item("U_RsnCode").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""source"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""toDate"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""transDocDt"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""transDocNo"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""transId"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""transMode"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""transName"":"""",") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""vehicleNo"":""""") & System.Environment.NewLine
+            FinalResult = FinalResult & ("}") & System.Environment.NewLine
+        End If
+
+
+        Return FinalResult
+    End Function
+
+    Public Function generateEwaybill(ByVal loginurl As String, ByVal ewayusername As String, ByVal ewaypassword As String, ByVal ewayauthousername As String, ByVal ewayauthopassword As String, ByVal generateurl As String) As String
+        Dim Result As String
+
+        Dim test1 As Test2 = Nothing
+
+        test1 = New Test2()
+
+        Dim authoStr As String
+        Dim authoUrl As String
+        Dim datavalue As String
+        Dim authourl1 As String
+        Dim cookievalue2 As String = ""
+
+        ' The login URL is extended with "&username=...", so the configured URL must already
+        ' contain a query string.
+        authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
+
+        Dim authoStröinv As String = ewayauthousername & ":" & ewayauthopassword
+        ' The API user and password are joined as "user:password", UTF-8 encoded and Base64
+        ' encoded, then passed to the login call.
+        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
+
+        cookievalue2 = test1.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        ' Whatever the login call returns is appended unchanged to the action URL.
+        authoUrl = generateurl & cookievalue2
+
+        datavalue = jsonresult("A")
+        Result = test1.generateEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
+
+        Return Result
+    End Function
+
+    Public Function Update(ByVal loginurl As String, ByVal ewayusername As String, ByVal ewaypassword As String, ByVal ewayauthousername As String, ByVal ewayauthopassword As String, ByVal Updateurl As String) As String
+        Dim Result As String
+
+        Dim test1 As Test2 = Nothing
+
+        test1 = New Test2()
+
+        Dim authoStr As String
+        Dim authoUrl As String
+        Dim datavalue As String
+        Dim authourl1 As String
+        Dim cookievalue2 As String = ""
+
+        authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
+
+        Dim authoStröinv As String = ewayauthousername & ":" & ewayauthopassword
+        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
+
+        cookievalue2 = test1.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        authoUrl = Updateurl & cookievalue2
+
+        datavalue = jsonresult("U")
+        Result = test1.UpdateEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
+
+        Return Result
+    End Function
+
+    Public Function Cancel(ByVal loginurl As String, ByVal ewayusername As String, ByVal ewaypassword As String, ByVal ewayauthousername As String, ByVal ewayauthopassword As String, ByVal Cancelurl As String) As String
+        Dim Result As String
+        Dim authourl1 As String
+        Dim test1 As Test2 = Nothing
+
+        test1 = New Test2()
+
+        Dim authoStr As String
+        Dim authoUrl As String
+        Dim datavalue As String
+        Dim cookievalue2 As String = ""
+
+        authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
+
+        Dim authoStröinv As String = ewayauthousername & ":" & ewayauthopassword
+        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
+        cookievalue2 = test1.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        authoUrl = Cancelurl & cookievalue2
+
+        datavalue = jsonresult("C")
+        Result = test1.CancelEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
+
+        Return Result
+    End Function
+
+    Private Function GenerateEWaybillNo() As Boolean
+        Dim stResult As String
+        Try
+            rs = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs5 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs2 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs22 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+
+            Dim StrFinalResult As String = ""
+            Dim ServiceResult As String
+            Dim cardcode123 As String
+
+            Dim Sqlstring As String
+
+            ' The first row's location GSTIN chooses the setup row. Invoices whose lines use
+            ' locations with different GSTINs are still keyed by this single value.
+            Sqlstring = "select c.GSTRegnNo 'from_gstin' from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
+
+            rs22.DoQuery(Sqlstring)
+            ' Only column 0 of the first row is read. The inner joins drop lines without a
+            ' location or without a ship-to ('S') address matching ShipToCode.
+            cardcode123 = rs22.Fields.Item(0).Value
+
+            ' TOP 1 without ORDER BY returns an arbitrary row if several setup rows share the same
+            ' GSTIN.
+            Sqlstring = "select  top 1 U_doc_cat as doc_cat, u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWGURL from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
+            rs.DoQuery(Sqlstring)
+            If rs.RecordCount > 0 Then
+                Dim sql As String
+                ' One row per invoice line. It repeats the header columns and adds per-line
+                ' product, HSN, quantity and tax rate. Tax codes not listed in a CASE map to '0'.
+                ' crt and srt use the same mapping. A missing customer GSTIN falls back to 'URP'.
+                ' Addresses are cut to 120 characters. doc_dt uses style 105 (dd-mm-yyyy).
+                sql = "Select 1 'sub_suply_typ','INV' 'doc_typ',a.docnum  'doc_no',CONVERT(VARCHAR(10), a.Docdate, 105) 'doc_dt',c.GSTRegnNo 'from_gstin',cast(c.Location as varchar(100)) 'from_tdr_name',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr1',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr2',cast(c.Location as varchar(50)) 'from_place',isnull(c.ZipCode,'')  'from_pincode',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'from_state_code',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'bill_from_state_code',isnull(d.GSTRegnNo,'URP') 'to_gstin',cast(a.CardName as varchar(100)) 'to_tdr_name',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr1',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr2',cast((select Name  from OCST where Code=d.State and GSTCode IS not NUll) as varchar(50)) 'to_place',isnull(d.ZipCode,'') 'to_pincode',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'to_state_code',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'bill_to_state_code',a.DocTotal 'val','1' 'trans_mode','' 'trans_dist','' 'trans_name','' 'trans_id','' 'trans_doc_no','' 'trans_doc_dt',a.U_VehicleNo 'vehicle_no','' 'erp_ref_id','' 'item_no',cast(b.Dscription as varchar(100)) 'product_name',cast(b.Dscription as varchar(100)) 'desc',(select ChapterID  from OCHP where AbsEntry=(select ChapterID  from OITM where ItemCode=b.ItemCode)) 'hsn_sc',b.Quantity 'qty',(select SalUnitMsr from OITM where itemcode=b.Itemcode) 'uqc',case when b.taxcode='IGST0' then '0' when b.taxcode='SIGST12' then '12' when b.taxcode='SIGST18' then '18' when b.taxcode='SIGST-AP' then '28'  else '0' end  'irt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'crt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'srt','0.00' 'csrt',cast(b.Vatsum as decimal(19,2)) 'taxval','0.00' 'cess_non_advol_value','0.00' 'sum_camt','0.00' 'sum_samt','0.00' 'sum_iamt','0.00' 'sum_csamt','' 'description','0.00' 'cess_non_advol_value','O' 'suply_typ','' 'erp_ref_addr','' 'transaction_type',c.GSTRegnNo 'dispatch_from_gstn',cast(c.Location as varchar(100)) 'dispatch_from_trade_name',d.GSTRegnNo 'ship_to_gstn',cast(a.CardName as varchar(100)) 'ship_to_trade_name','0.00' 'other_value','0.00' 'sum_cess_non_advol_value',isnull(U_WayBillNo,'') 'U_WayBillNo',CANCELED,U_CStatus,U_URsnCode,Comments,a.CreateDate  from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
+                rs5.DoQuery(sql)
+                If rs5.RecordCount > 0 Then
+
+                    ' generateEwaybill calls jsonresult("A"), which reads the shared fields rs and
+                    ' rs5. Both must be queried and positioned on their first rows before this
+                    ' call.
+                    ServiceResult = generateEwaybill(rs.Fields.Item("LoginURL").Value, rs.Fields.Item("U_EWUName").Value, rs.Fields.Item("U_EWPWD").Value, rs.Fields.Item("U_EWAUName").Value, rs.Fields.Item("U_EWAUPWD").Value, rs.Fields.Item("U_EWGURL").Value)
+
+                    ' Success is recognised only by the "EwayBil:" marker in the reply. The marker
+                    ' is stripped and the rest is stored as the bill number. Any other reply is
+                    ' stored as an error text in U_WBEMsg.
+                    If ServiceResult.Contains("EwayBil:") Then
+                        ' The sub-select picks the highest DocEntry with this DocNum. When several
+                        ' invoices share a number, the newest one is the one read and written.
+                        stResult = "update OINV set U_WayBillNo=" & ServiceResult.Replace("EwayBil:", "") & " where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"""
+
+                        rs2.DoQuery("update OINV set U_WayBillNo='" & SqlEscape(ServiceResult.Replace("EwayBil:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+
+                        StrFinalResult = "success"
+                    Else
+                        stResult = "update OINV set U_WBEMsg='" & ServiceResult.Replace("Error Message:", "") & "' where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"
+                        rs2.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(ServiceResult.Replace("Error Message:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+
+                    End If
+                End If
+            End If
+            ' Both branches set the result to True. Only an exception returns False, and only then
+            ' does the caller show the service-problem message.
+            If StrFinalResult = "success" Then
+
+                StrFinalResult = "EWaybill Generated  Successfully!!"
+                SBO_Application.MessageBox("E-Waybill Generated Successfully!!")
+                GenerateEWaybillNo = True
+
+            Else
+                stResult = ""
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+
+                GenerateEWaybillNo = True
+            End If
+        Catch ex As Exception
+            stResult = "update OINV set U_WBEMsg='" & RESULT & "' where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"
+            rs2.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+            GenerateEWaybillNo = False
+        End Try
+
+    End Function
+
+    Private Function UpdateEWaybillNo() As String
+        Try
+            Dim cardcode123 As String
+            Dim authoStr As String = ""
+
+            rs = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs5 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs2 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs22 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            Dim Sqlstring1 As String = ""
+            Dim Sqlstring2 As String = ""
+
+
+            Sqlstring1 = "select c.GSTRegnNo 'from_gstin' from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
+            rs22.DoQuery(Sqlstring1)
+            cardcode123 = rs22.Fields.Item(0).Value
+
+            Sqlstring2 = "select  top 1  u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWUUrl from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
+            rs.DoQuery(Sqlstring2)
+            If rs.RecordCount > 0 Then
+                Dim sql As String
+                sql = "Select 1 'sub_suply_typ','INV' 'doc_typ',a.docnum  'doc_no',CONVERT(VARCHAR(10), a.Docdate, 105) 'doc_dt',c.GSTRegnNo 'from_gstin',cast(c.Location as varchar(100)) 'from_tdr_name',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr1',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr2',cast(c.Location as varchar(50)) 'from_place',isnull(c.ZipCode,'')  'from_pincode',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'from_state_code',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'bill_from_state_code',isnull(d.GSTRegnNo,'URP') 'to_gstin',cast(a.CardName as varchar(100)) 'to_tdr_name',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr1',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr2',cast((select Name  from OCST where Code=d.State and GSTCode IS not NUll) as varchar(50)) 'to_place',isnull(d.ZipCode,'') 'to_pincode',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'to_state_code',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'bill_to_state_code',a.DocTotal 'val','' 'trans_mode','' 'trans_dist',cast(a.U_TransporterName as varchar(100))    'trans_name',a.U_TransCode 'trans_id','' 'trans_doc_no','' 'trans_doc_dt',a.U_VehicleNo 'vehicle_no','' 'erp_ref_id','' 'item_no',cast(b.Dscription as varchar(100)) 'product_name',cast(b.Dscription as varchar(100)) 'desc',(select ChapterID  from OCHP where AbsEntry=(select ChapterID  from OITM where ItemCode=b.ItemCode)) 'hsn_sc',b.Quantity 'qty',(select SalUnitMsr from OITM where itemcode=b.Itemcode) 'uqc',case when b.taxcode='IGST0' then '0' when b.taxcode='SIGST12' then '12' when b.taxcode='SIGST18' then '18' when b.taxcode='SIGST-AP' then '28'  else '0' end  'irt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'crt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'srt','0.00' 'csrt',cast(b.Vatsum as decimal(19,2)) 'taxval','0.00' 'cess_non_advol_value','0.00' 'sum_camt','0.00' 'sum_samt','0.00' 'sum_iamt','0.00' 'sum_csamt','' 'description','0.00' 'cess_non_advol_value','O' 'suply_typ','' 'erp_ref_addr','' 'transaction_type',c.GSTRegnNo 'dispatch_from_gstn',cast(c.Location as varchar(100)) 'dispatch_from_trade_name',d.GSTRegnNo 'ship_to_gstn',cast(a.CardName as varchar(100)) 'ship_to_trade_name','0.00' 'other_value','0.00' 'sum_cess_non_advol_value',isnull(U_WayBillNo,'') 'U_WayBillNo',CANCELED,U_CStatus,U_URsnCode,Comments,a.CreateDate  from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
+                rs5.DoQuery(sql)
+                If rs5.RecordCount > 0 Then
+
+
+                    authoStr = Update(rs.Fields.Item("LoginURL").Value, rs.Fields.Item("U_EWUName").Value, rs.Fields.Item("U_EWPWD").Value, rs.Fields.Item("U_EWAUName").Value, rs.Fields.Item("U_EWAUPWD").Value, rs.Fields.Item("U_EWUUrl").Value)
+
+                    ' The status stored on the invoice has the "EwayBilU:" prefix removed. The
+                    ' value returned to the caller still carries it.
+                    rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilU:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+
+
+                End If
+
+            End If
+            ''clear object recordsets
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+
+            ' This is "" when no setup row or no invoice row is found. The caller then shows no
+            ' status.
+            UpdateEWaybillNo = authoStr
+
+
+        Catch ex As Exception
+            rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+            UpdateEWaybillNo = RESULT
+
+        End Try
+
+    End Function
+
+    Private Function CancelEWaybillNo() As String
+        Try
+            Dim cardcode123 As String
+            Dim authoStr As String = ""
+
+            rs = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs5 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs2 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs22 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            Dim Sqlstring1 As String = ""
+            Dim Sqlstring2 As String = ""
+
+
+            Sqlstring1 = "select c.GSTRegnNo 'from_gstin' from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
+            rs22.DoQuery(Sqlstring1)
+            cardcode123 = rs22.Fields.Item(0).Value
+
+            Sqlstring2 = "select  top 1  u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWCUrl from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
+            rs.DoQuery(Sqlstring2)
+            If rs.RecordCount > 0 Then
+                Dim sql As String
+                ' This query also requires a.CANCELED='Y'. A cancel request is therefore sent only
+                ' after the invoice itself is cancelled in the ERP; otherwise rs5 is empty,
+                ' nothing is sent and the function returns "".
+                sql = "Select 1 'sub_suply_typ','INV' 'doc_typ',a.docnum  'doc_no',CONVERT(VARCHAR(10), a.Docdate, 105) 'doc_dt',c.GSTRegnNo 'from_gstin',cast(c.Location as varchar(100)) 'from_tdr_name',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr1',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr2',cast(c.Location as varchar(50)) 'from_place',isnull(c.ZipCode,'')  'from_pincode',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'from_state_code',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'bill_from_state_code',isnull(d.GSTRegnNo,'URP') 'to_gstin',cast(a.CardName as varchar(100)) 'to_tdr_name',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr1',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr2',cast((select Name  from OCST where Code=d.State and GSTCode IS not NUll) as varchar(50)) 'to_place',isnull(d.ZipCode,'') 'to_pincode',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'to_state_code',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'bill_to_state_code',a.DocTotal 'val','' 'trans_mode','' 'trans_dist',cast(a.U_TransporterName as varchar(100))    'trans_name',a.U_TransCode 'trans_id','' 'trans_doc_no','' 'trans_doc_dt',a.U_VehicleNo 'vehicle_no','' 'erp_ref_id','' 'item_no',cast(b.Dscription as varchar(100)) 'product_name',cast(b.Dscription as varchar(100)) 'desc',(select ChapterID  from OCHP where AbsEntry=(select ChapterID  from OITM where ItemCode=b.ItemCode)) 'hsn_sc',b.Quantity 'qty',(select SalUnitMsr from OITM where itemcode=b.Itemcode) 'uqc',case when b.taxcode='IGST0' then '0' when b.taxcode='SIGST12' then '12' when b.taxcode='SIGST18' then '18' when b.taxcode='SIGST-AP' then '28'  else '0' end  'irt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'crt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'srt','0.00' 'csrt',cast(b.Vatsum as decimal(19,2)) 'taxval','0.00' 'cess_non_advol_value','0.00' 'sum_camt','0.00' 'sum_samt','0.00' 'sum_iamt','0.00' 'sum_csamt','' 'description','0.00' 'cess_non_advol_value','O' 'suply_typ','' 'erp_ref_addr','' 'transaction_type',c.GSTRegnNo 'dispatch_from_gstn',cast(c.Location as varchar(100)) 'dispatch_from_trade_name',d.GSTRegnNo 'ship_to_gstn',cast(a.CardName as varchar(100)) 'ship_to_trade_name','0.00' 'other_value','0.00' 'sum_cess_non_advol_value',isnull(U_WayBillNo,'') 'U_WayBillNo',CANCELED,U_CStatus,U_URsnCode,Comments,a.CreateDate,a.U_RsnCode  from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address      where a.doctotal>=50000 and a.CANCELED='Y' and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
+                rs5.DoQuery(sql)
+                If rs5.RecordCount > 0 Then
+
+
+                    authoStr = Cancel(rs.Fields.Item("LoginURL").Value, rs.Fields.Item("U_EWUName").Value, rs.Fields.Item("U_EWPWD").Value, rs.Fields.Item("U_EWAUName").Value, rs.Fields.Item("U_EWAUPWD").Value, rs.Fields.Item("U_EWCUrl").Value)
+
+                    ' The cancel reply is stored in the same U_CStatus field as update replies,
+                    ' with the same prefix stripped.
+                    rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilU:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+
+
+                End If
+
+            End If
+            ''clear object recordsets
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+
+            CancelEWaybillNo = authoStr
+
+
+        Catch ex As Exception
+            rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+
+            CancelEWaybillNo = RESULT
+
+        End Try
+
+    End Function
+
+    Private Function NewMethod() As String
+        Dim FinalResult As String = ""
+        ' Each rs5 row is one invoice line. The header fields are taken from rs and from the first
+        ' row only. Every row becomes one item, and the closing brackets are written after the
+        ' last row. With no rows the result is "". The loop moves rs5 to its end, so any later
+        ' read of rs5 fields needs a new query.
+        For i = 0 To rs5.RecordCount - 1
+
+            If (i = 0) Then
+
+                FinalResult = FinalResult & ("{") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_cat"": """ + rs.Fields.Item("doc_cat").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""bp_id"": """ + rs.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""batch_id"": """ + rs.Fields.Item("batch_id").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_source"": """ + rs.Fields.Item("doc_source").Value.ToString + """,") & System.Environment.NewLine
+                ' dl_key_act is written without quotes, so the setup value must already be a valid
+                ' JSON literal such as a number or true/false.
+                FinalResult = FinalResult & ("""dl_key_act"": " + rs.Fields.Item("dl_key_act").Value.ToString + ",") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""gstin"": """ + rs.Fields.Item("gstin").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""ewbs"": [") & System.Environment.NewLine
+                FinalResult = FinalResult & ("{") & System.Environment.NewLine
+                ' sub_suply_typ is always sent as "1". The column of that name in rs5 is not read
+                ' here.
+                FinalResult = FinalResult & ("""sub_suply_typ"": ""1"",") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_typ"": """ + rs5.Fields.Item("doc_typ").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_no"": """ + rs5.Fields.Item("doc_no").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_dt"": """ + rs5.Fields.Item("doc_dt").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_gstin"": """ + rs5.Fields.Item("from_gstin").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_tdr_name"": """ + rs5.Fields.Item("from_tdr_name").Value.ToString + """,") & System.Environment.NewLine
+                ' Only commas are replaced by spaces. Quotes, backslashes and other characters in
+                ' ERP data go into the JSON unchanged.
+                FinalResult = FinalResult & ("""from_addr1"": """ + rs5.Fields.Item("from_addr1").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_addr2"": """ + rs5.Fields.Item("from_addr2").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_place"": """ + rs5.Fields.Item("from_place").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_pincode"": """ + rs5.Fields.Item("from_pincode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_state_code"": """ + rs5.Fields.Item("from_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""bill_from_state_code"": """ + rs5.Fields.Item("bill_from_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+
+                FinalResult = FinalResult & ("""to_gstin"": """ + rs5.Fields.Item("to_gstin").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_tdr_name"": """ + rs5.Fields.Item("to_tdr_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_addr1"": """ + rs5.Fields.Item("to_addr1").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_addr2"": """ + rs5.Fields.Item("to_addr2").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_place"": """ + rs5.Fields.Item("to_place").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_pincode"": """ + rs5.Fields.Item("to_pincode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_state_code"": """ + rs5.Fields.Item("to_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""bill_to_state_code"": """ + rs5.Fields.Item("bill_to_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+
+                ' val is sent as a quoted string holding DocTotal's text as the recordset formats
+                ' it.
+                FinalResult = FinalResult & ("""val"": """ + rs5.Fields.Item("val").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_mode"": """ + rs5.Fields.Item("trans_mode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_dist"": """ + rs5.Fields.Item("trans_dist").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_name"": """ + rs5.Fields.Item("trans_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_id"": """ + rs5.Fields.Item("trans_id").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_doc_no"": """ + rs5.Fields.Item("trans_doc_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_doc_dt"": """ + rs5.Fields.Item("trans_doc_dt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""vehicle_no"": """ + rs5.Fields.Item("vehicle_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""erp_ref_id"": """ + rs5.Fields.Item("erp_ref_id").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""sum_camt"":0,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""sum_samt"":0,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""sum_iamt"":0,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""sum_csamt"":0,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""description"": "" "" ,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""suply_typ"":""O"",") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""erp_ref_addr"":""IN76"",") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""transaction_type"":1,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""dispatch_from_gstn"": """ + rs5.Fields.Item("dispatch_from_gstn").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""ship_to_gstn"": """ + rs5.Fields.Item("ship_to_gstn").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""ship_to_trade_name"": """ + rs5.Fields.Item("ship_to_trade_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""other_value"": """ + rs5.Fields.Item("other_value").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""sum_cess_non_advol_value"": 0,") & System.Environment.NewLine
+
+                FinalResult = FinalResult & ("""items"": [") & System.Environment.NewLine
+
+            End If
+            FinalResult = FinalResult & ("{") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""item_no"": """ + rs5.Fields.Item("item_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""product_name"": """ + rs5.Fields.Item("product_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""desc"": """ + rs5.Fields.Item("desc").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            ' Dots are removed from the HSN code, so a chapter ID like 8471.30 is sent as 847130.
+            FinalResult = FinalResult & ("""hsn_sc"": """ + rs5.Fields.Item("hsn_sc").Value.ToString.Replace(".", "") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""qty"": """ + rs5.Fields.Item("qty").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""uqc"": """ + rs5.Fields.Item("uqc").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""irt"": """ + rs5.Fields.Item("irt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""crt"": """ + rs5.Fields.Item("crt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""srt"": """ + rs5.Fields.Item("srt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""csrt"": """ + rs5.Fields.Item("csrt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""txval"": """ + rs5.Fields.Item("taxval").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""cess_non_advol_value"": """ + rs5.Fields.Item("cess_non_advol_value").Value.ToString.Replace(",", " ") + """") & System.Environment.NewLine
+
+            If i = (rs5.RecordCount - 1) Then
+                FinalResult = FinalResult & ("}") & System.Environment.NewLine
+                FinalResult = FinalResult & ("]") & System.Environment.NewLine
+                FinalResult = FinalResult & ("}") & System.Environment.NewLine
+
+                FinalResult = FinalResult & ("]") & System.Environment.NewLine
+                FinalResult = FinalResult & ("}") & System.Environment.NewLine
+
+
+            Else
+                FinalResult = FinalResult & ("},") & System.Environment.NewLine
+
+            End If
+            rs5.MoveNext()
+        Next
+        Return FinalResult
+    End Function
+
+    Public Function jsonresult(ByVal Type As String) As String
+
+        ' Any Type other than "A" or "U" builds the cancel payload.
+        If Type = "A" Then
+            jsonresult = NewMethod()
+        ElseIf Type = "U" Then
+            jsonresult = newmethodUpdate()
+        Else
+            jsonresult = NewMethodCancel()
+        End If
+
+    End Function
+
+    Public Overrides Sub HANDLE_FORMDATA_EVENTS(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
+        Try
+            With BusinessObjectInfo
+                Select Case .EventType
+                    Case SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD
+                        ' Generation runs only after the add has succeeded. It relies on
+                        ' EWBillFlag and DocNumber set in the before-action press of button 1.
+                        If .EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD And .ActionSuccess Then
+                            If EWBillFlag = "Y" Then
+                                Dim EWaybillflag As Boolean
+                                EWaybillflag = GenerateEWaybillNo()
+                                If EWaybillflag = True Then
+                                    SBO_Application.StatusBar.SetText("E-Waybill Generated Successfully", SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+
+                                Else
+                                    SBO_Application.StatusBar.SetText("There is a problem in E-Waybill Generation Due to service!!", SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+
+                                End If
+                            End If
+                        End If
+                    Case SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD
+
+                        ' This must match the visibility rules in the form-activate handler.
+                        If (m_SBO_Form.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Or m_SBO_Form.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE) Then
+                            If FormText("29").Value.Replace("INR", "").Trim <> "" Then
+                                If FormText("29").Value.Replace("INR", "").Trim >= 50000 Then
+                                    If FormCombo("81").Value.Trim = "4" Then ''Credit Note
+
+                                        If FormItem("EWAYC").Visible = False Then
+                                            FormItem("EWAYC").Visible = True
+                                        End If
+
+                                        If FormItem("EWAYU").Visible = True Then
+                                            FormItem("EWAYU").Visible = False
+                                        End If
+                                    Else
+                                        If FormItem("EWAYU").Visible = False Then
+                                            FormItem("EWAYU").Visible = True
+                                        End If
+                                        If FormItem("EWAYC").Visible = True Then
+                                            FormItem("EWAYC").Visible = False
+                                        End If
+                                    End If
+
+                                Else
+                                    If FormItem("EWAYU").Visible = True Then
+                                        FormItem("EWAYU").Visible = False
+                                    End If
+                                    If FormItem("EWAYC").Visible = True Then
+                                        FormItem("EWAYC").Visible = False
+                                    End If
+                                End If
+
+
+                            End If
+                        End If
+
+                End Select
+
+            End With
+
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        End Try
+    End Sub
+
+    Public Overrides Sub HANDLE_MENU_EVENTS(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
+
+    End Sub
+
+    Public Overrides Function ModalFormEventAllowed(ByRef pVal As SAPbouiCOM.MenuEvent) As Boolean
+
+    End Function
+
+    Public Overrides Sub SBO_Application_StatusBarEvent(Text As String, MessageType As SAPbouiCOM.BoStatusBarMessageType)
+
+    End Sub
+
+    ''' <summary>
+    ''' This doubles single quotes so that values can sit inside '...' in SQL text. For example, A'B
+    ''' becomes A''B, and Nothing becomes "".
+    ''' </summary>
+    Private Function SqlEscape(ByVal value As String) As String
+        If value Is Nothing Then Return ""
+        Return value.Replace("'", "''")
+    End Function
+End Class

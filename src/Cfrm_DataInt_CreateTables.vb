@@ -1,0 +1,77 @@
+Imports Integration_AddonBase
+
+''' <summary>
+''' Creates the user table that the field step adds its columns to.
+''' </summary>
+Public Class Cfrm_DataInt_CreateTables
+    Private muc_ParentAddon As SBO_AddOn
+    Private mst_ErrNumber As String
+    Private min_ErrMsg As Integer
+    Private iRetCode As Integer
+    Private lErrCode As Integer
+    Private sErrMsg As String
+    Sub New(ByRef puc_ParentAddon As SBO_AddOn)
+        muc_ParentAddon = puc_ParentAddon
+    End Sub
+    Public Sub Create()
+        Try
+
+            ' The maximum is 200, and AddTables sets the value to 5 at most.
+            PrgBar1 = muc_ParentAddon.SBO_Application.StatusBar.CreateProgressBar("Creating Tables....", 200, False)
+            PrgBar1.Value = 0
+
+            If AddTables() = False Then
+                PrgBar1.Stop()
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar1)
+                Exit Sub
+            End If
+
+            PrgBar1.Stop()
+
+            muc_ParentAddon.SBO_Application.MessageBox("Tables are Added", 1, "Ok", "", "")
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar1)
+
+        Catch ex As Exception
+            muc_ParentAddon.SBO_Application.MessageBox(ex.Message, 1, "Ok", "", "")
+        End Try
+    End Sub
+    Private PrgBar1 As SAPbouiCOM.ProgressBar
+    Private Function AddTables() As Boolean
+        Dim objUserTable As SAPbobsCOM.UserTablesMD
+        Try
+
+            ' If the table already exists, nothing is added and the function still returns True.
+            objUserTable = muc_ParentAddon.SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+
+            'Create JALBENEX_INTCONFIG
+
+            If Not objUserTable.GetByKey("JALBENEX_INTCONFIG") Then
+                PrgBar1.Text = "JALBENEX_INTCONFIG"
+                PrgBar1.Value = 5
+
+                ' The name is given without the "@" prefix that the database puts on user tables.
+                objUserTable.TableName = "JALBENEX_INTCONFIG"
+                objUserTable.TableDescription = "IntegConfigTable"
+                ' bott_NoObject makes a plain table that is not tied to a user-defined object.
+                objUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+                If objUserTable.Add <> 0 Then
+
+
+                    ' The first argument receives the error code and the second the message. The
+                    ' names of the two variables do not follow this order.
+                    muc_ParentAddon.SBO_Company.GetLastError(min_ErrMsg, mst_ErrNumber)
+                    muc_ParentAddon.SBO_Application.MessageBox("Error Adding  IntConfigMasterTable " & mst_ErrNumber & min_ErrMsg, 1, "Ok", "", "")
+                    AddTables = False
+                    Exit Function
+                End If
+            End If
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(objUserTable)
+
+            AddTables = True
+        Catch ex As Exception
+            muc_ParentAddon.SBO_Application.MessageBox(ex.Message, 1, "Ok", "", "")
+
+        End Try
+    End Function
+
+End Class
