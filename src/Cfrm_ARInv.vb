@@ -8,6 +8,12 @@ Imports Integration_Enums
 Public Class Cfrm_ARInv
     Inherits SBO_Form
 
+    Private rs, rs2, rs5, rs22, rsdatediff As SAPbobsCOM.Recordset
+    Private DocTypes As String
+    Private oDBDataSource, oDBDataSource1 As SAPbouiCOM.DBDataSource
+    Private oItemRef3, newbuttonitem, newbuttonitem1 As SAPbouiCOM.Item
+    Private newobutton, newobutton1 As SAPbouiCOM.Button
+
     Public Sub New(ByRef ParentAddon As SBO_AddOn, Optional ByVal PoNums As String = "", Optional ByVal Docnm As String = "", Optional ByVal AppName As String = "")
         MyBase.New(ParentAddon, enSBO_LoadFormTypes.sBO_FromXml, Docnm, "", PoNums, "")
         Try
