@@ -241,8 +241,9 @@ Public Class Integration_Modules
                     System.Windows.Forms.Application.Exit()
                 Case SAPbouiCOM.BoAppEventTypes.aet_ShutDown
                     ' Closes every client form whose UniqueID belongs to a form this add-on has
-                    ' open, then exits.
-                    For CloseRowIDIndex = 1 To SBO_Application.Forms.Count
+                    ' open, then exits. The walk goes from the last position down, as closing a
+                    ' form shifts the positions after it.
+                    For CloseRowIDIndex = SBO_Application.Forms.Count To 1 Step -1
                         For Each sboForm As SBO_Form In col_SBOFormsOpened
                             If sboForm.UniqueID = SBO_Application.Forms.Item(CloseRowIDIndex).UniqueID Then
                                 SBO_Application.Forms.Item(CloseRowIDIndex).Close()

@@ -170,6 +170,10 @@ Public Class Application
                 RaiseEvent MenuEvent(oEvent, bubble)
             Case "show"
                 ' The client's screen: the active form's items.
+                If oForm Is Nothing Then
+                    Console.WriteLine("No form is open")
+                    Exit Sub
+                End If
                 Console.WriteLine("Form " & oForm.UniqueID & " (" & oForm.Type & ", " & oForm.Mode.ToString() & ")")
                 For Each oItem As Item In oForm.Items
                     Console.WriteLine("  " & oItem.UniqueID & ": " & oItem.Text & If(oItem.Visible, "", " (hidden)"))

@@ -189,10 +189,10 @@ Public Class Item
         If TypeOf Specific Is Button Then
             Specific.Caption = String.Join(" ", Words)
         ElseIf TypeOf Specific Is ComboBox Then
-            Specific.ValidValues.AddRange(Words)
+            DirectCast(Specific, ComboBox).ValidValues.AddRange(Words)
         ElseIf TypeOf Specific Is Matrix Then
             For Each column As String In Words
-                Specific.Columns.Add(column)
+                DirectCast(Specific, Matrix).Columns.Add(column)
             Next
         End If
     End Sub
