@@ -635,8 +635,8 @@ Public Class Cfrm_ARInv
                     authoStr = Cancel(rs.Fields.Item("LoginURL").Value, rs.Fields.Item("U_EWUName").Value, rs.Fields.Item("U_EWPWD").Value, rs.Fields.Item("U_EWAUName").Value, rs.Fields.Item("U_EWAUPWD").Value, rs.Fields.Item("U_EWCUrl").Value)
 
                     ' The cancel reply is stored in the same U_CStatus field as update replies,
-                    ' with the same prefix stripped.
-                    rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilU:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+                    ' with its own prefix stripped.
+                    rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilC:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
 
                 End If

@@ -111,9 +111,8 @@ Public Class Test2
                 Else
                     If Not IsNothing(wipo.responseObject.ewb_err_docs) Then
                         If wipo.responseObject.ewb_err_docs.Count > 0 Then
-                            ' Mid is 1-based, so this drops the first character and keeps at most
-                            ' 200 more.
-                            RESULT = "Error Message:" + Mid(wipo.responseObject.ewb_err_docs(0).asp_err_msgs(0).ToString(), 2, 200)
+                            ' Mid is 1-based, so this keeps the first 200 characters.
+                            RESULT = "Error Message:" + Mid(wipo.responseObject.ewb_err_docs(0).asp_err_msgs(0).ToString(), 1, 200)
 
                         End If
                     End If
@@ -126,7 +125,7 @@ Public Class Test2
             RESULT = ex.Message.Trim
             ' The inner exception's message is preferred when there is one; RESULT keeps the full
             ' outer message.
-            Return "Error Message:" + Mid(If(ex.InnerException IsNot Nothing, ex.InnerException, ex).Message.ToString(), 2, 200)
+            Return "Error Message:" + Mid(If(ex.InnerException IsNot Nothing, ex.InnerException, ex).Message.ToString(), 1, 200)
         End Try
 
     End Function
@@ -179,7 +178,7 @@ Public Class Test2
             Return RESULT
         Catch ex As Exception
             RESULT = ex.Message.Trim
-            Return "Error Message:" + Mid(If(ex.InnerException IsNot Nothing, ex.InnerException, ex).Message.ToString(), 2, 200)
+            Return "Error Message:" + Mid(If(ex.InnerException IsNot Nothing, ex.InnerException, ex).Message.ToString(), 1, 200)
         End Try
 
     End Function
@@ -233,7 +232,7 @@ Public Class Test2
 
         Catch ex As Exception
             RESULT = ex.Message.Trim
-            Return "Error Message:" + Mid(If(ex.InnerException IsNot Nothing, ex.InnerException, ex).Message.ToString(), 2, 200)
+            Return "Error Message:" + Mid(If(ex.InnerException IsNot Nothing, ex.InnerException, ex).Message.ToString(), 1, 200)
         End Try
 
     End Function

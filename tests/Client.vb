@@ -13,11 +13,13 @@ Public Module Client
     End Class
 
     ''' <summary>
-    ''' A new company database made from stubs/company.sql.
+    ''' A new company database made from stubs/company.sql, with the README's example data for a
+    ''' service on the port given.
     ''' </summary>
-    Public Function NewCompany() As String
+    Public Function NewCompany(Optional ByVal ServicePort As Integer = 0) As String
         Dim database As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db")
         Run("sqlite3", Quote(database), File.ReadAllText(Path.Combine(Folder, "company.sql")))
+        If ServicePort <> 0 Then Run("sqlite3", Quote(database), File.ReadAllText(Path.Combine(Folder, "data.sql")).Replace("127.0.0.1:8787", "127.0.0.1:" & ServicePort))
         Return database
     End Function
 
@@ -53,4 +55,35 @@ Public Module Client
             Return New Session With {.Output = output.Result, .Exited = exited}
         End Using
     End Function
+
+    ''' <summary>
+    ''' The e-way bill service stand-in on a free port of 127.0.0.1.
+    ''' </summary>
+    Public Class Service
+        Implements IDisposable
+        Public ReadOnly Port As Integer
+        Private ReadOnly m_Process As Process
+
+        Public Sub New()
+            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            probe.Start()
+            Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+            probe.Stop()
+            m_Process = Process.Start(New ProcessStartInfo("mono", Quote(Path.Combine(Folder, "EwbService.exe")) & " " & Port) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            m_Process.StandardOutput.ReadLine()
+        End Sub
+
+        ''' <summary>
+        ''' Stops the service and gives the paths of the requests it answered, a line each.
+        ''' </summary>
+        Public Function [Stop]() As String
+            Dispose()
+            Return m_Process.StandardOutput.ReadToEnd()
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not m_Process.HasExited Then m_Process.Kill()
+            m_Process.WaitForExit()
+        End Sub
+    End Class
 End Module

@@ -67,8 +67,10 @@ Public Class Application
     Public Property MetadataAutoRefresh As Boolean = True
     Private WithEvents m_Input As New System.Windows.Forms.Timer With {.Interval = 1, .Enabled = True}
     Private m_InputEnded As Boolean
+    Private ReadOnly m_DatabaseFile As String
 
     Friend Sub New(ByVal ConnectionString As String)
+        m_DatabaseFile = ConnectionString
         Company = New Company(ConnectionString)
         StatusBar = New StatusBar(Me)
         ' The Modules menu, under which add-ons put their own.
@@ -148,6 +150,7 @@ Public Class Application
             Case "mode"
                 oForm.Mode = [Enum].Parse(GetType(BoFormMode), "fm_" & arg.ToUpperInvariant() & "_MODE")
             Case "load"
+                ShowDocument(oForm)
                 oForm.Mode = BoFormMode.fm_OK_MODE
                 If FormDataEvents(oForm, BoEventTypes.et_FORM_DATA_LOAD, True) Then FormDataEvents(oForm, BoEventTypes.et_FORM_DATA_LOAD, False)
             Case "press"
@@ -181,6 +184,27 @@ Public Class Application
             Case Else
                 Console.WriteLine("Client: unknown command " & words(0))
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' Shows the stored document whose number is in item 8: the columns of its row in the form's
+    ''' table fill the side form's items of the same name, such as U_WayBillNo.
+    ''' </summary>
+    Private Sub ShowDocument(ByVal oForm As Form)
+        If oForm.Table = "" Then Exit Sub
+        Using connection As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & m_DatabaseFile)
+            connection.Open()
+            Using cmd As New Mono.Data.Sqlite.SqliteCommand("select * from [" & oForm.Table & "] where DocNum = @p order by DocEntry desc limit 1", connection)
+                cmd.Parameters.AddWithValue("@p", oForm.Items.Item("8").Specific.Value)
+                Using reader = cmd.ExecuteReader()
+                    If Not reader.Read() Then Exit Sub
+                    Dim oSide As Form = Forms.Item(oForm.UDFFormUID)
+                    For i As Integer = 0 To reader.FieldCount - 1
+                        If oSide.Items.Exists(reader.GetName(i)) Then oSide.Items.Item(reader.GetName(i)).SetValue(If(reader.IsDBNull(i), "", CStr(reader.GetValue(i))))
+                    Next
+                End Using
+            End Using
+        End Using
     End Sub
 
     ''' <summary>

@@ -79,6 +79,10 @@ Public Class Forms
             While Not definitions.EndOfStream
                 Dim words As String() = definitions.ReadLine().Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                 If words.Length < 3 OrElse words(0) <> Type Then Continue While
+                If words(1) = "table" Then
+                    oForm.Table = words(2)
+                    Continue While
+                End If
                 oForm.Items.Add(words(1), [Enum].Parse(GetType(BoFormItemTypes), words(2))).Define(words.Skip(3).ToArray())
             End While
         End Using
@@ -105,6 +109,8 @@ Public Class Form
     Public ReadOnly Property DataSources As New DataSources
     Public Property Mode As BoFormMode = BoFormMode.fm_ADD_MODE
     Public Property UDFFormUID As String = ""
+    ' The table of the documents that the form shows, if any.
+    Friend Table As String = ""
 
     Friend Sub New(ByVal Forms As Forms, ByVal UniqueID As String, ByVal Type As String, ByVal TypeCount As Integer)
         m_Forms = Forms
