@@ -90,8 +90,10 @@ Module EwbService
         Dim action As String = Request.Path.Trim("/"c).ToLowerInvariant()
         If action = "login" Then
             ' The user and password come in the query, the API user in a Basic Authorization header.
-            If Not Request.Headers.ContainsKey("Authorization") Then Request.Headers("Authorization") = ""
-            If Not Request.Query.ContainsKey("username") OrElse Request.Query("username") = "" OrElse Not Request.Query.ContainsKey("password") OrElse Request.Query("password") = "" OrElse Not Request.Headers("Authorization").StartsWith("Basic ") OrElse Request.Headers("Authorization").Length = 6 Then
+            Dim authorization As String = ""
+            Request.Headers.TryGetValue("Authorization", authorization)
+            Dim given As Func(Of String, Boolean) = Function(key) Request.Query.ContainsKey(key) AndAlso Request.Query(key) <> ""
+            If Not given("username") OrElse Not given("password") OrElse Not authorization.StartsWith("Basic ") Then
                 Status = 401
                 Return New JObject From {{"error", "The login needs a user, a password and an API user"}}
             End If
