@@ -154,14 +154,14 @@ Public Class Application
                 oForm.Mode = BoFormMode.fm_OK_MODE
                 If FormDataEvents(oForm, BoEventTypes.et_FORM_DATA_LOAD, True) Then FormDataEvents(oForm, BoEventTypes.et_FORM_DATA_LOAD, False)
             Case "press"
-                If Not ItemEvents(oForm, BoEventTypes.et_ITEM_PRESSED, arg, 0, True) Then Exit Sub
+                If Not RaiseItemEvent(oForm, BoEventTypes.et_ITEM_PRESSED, True, arg) Then Exit Sub
                 If arg = "1" AndAlso oForm.Mode = BoFormMode.fm_ADD_MODE Then
                     ' The client adds the document; the add-on learns of it through the data events.
                     If Not FormDataEvents(oForm, BoEventTypes.et_FORM_DATA_ADD, True) Then Exit Sub
                     FormDataEvents(oForm, BoEventTypes.et_FORM_DATA_ADD, False)
                     StatusBar.SetText("Operation completed successfully", BoMessageTime.bmt_Short, BoStatusBarMessageType.smt_Success)
                 End If
-                ItemEvents(oForm, BoEventTypes.et_ITEM_PRESSED, arg, 0, False)
+                RaiseItemEvent(oForm, BoEventTypes.et_ITEM_PRESSED, False, arg)
             Case "key"
                 ItemEvents(oForm, BoEventTypes.et_KEY_DOWN, "", CInt(arg))
             Case "menu"
@@ -208,17 +208,19 @@ Public Class Application
     End Sub
 
     ''' <summary>
-    ''' Raises an item event before and, unless the add-on clears BubbleEvent or Before is given,
-    ''' after; returns BubbleEvent.
+    ''' Raises an item event before and, unless the add-on clears BubbleEvent, after.
     ''' </summary>
-    Private Function ItemEvents(ByVal oForm As Form, ByVal EventType As BoEventTypes, Optional ByVal ItemUID As String = "", Optional ByVal CharPressed As Integer = 0, Optional ByVal Before As Boolean? = Nothing) As Boolean
+    Private Sub ItemEvents(ByVal oForm As Form, ByVal EventType As BoEventTypes, Optional ByVal ItemUID As String = "", Optional ByVal CharPressed As Integer = 0)
+        If RaiseItemEvent(oForm, EventType, True, ItemUID, CharPressed) Then RaiseItemEvent(oForm, EventType, False, ItemUID, CharPressed)
+    End Sub
+
+    ''' <summary>
+    ''' Raises one item event and returns BubbleEvent.
+    ''' </summary>
+    Private Function RaiseItemEvent(ByVal oForm As Form, ByVal EventType As BoEventTypes, ByVal BeforeAction As Boolean, Optional ByVal ItemUID As String = "", Optional ByVal CharPressed As Integer = 0) As Boolean
+        Dim oEvent As New Global.SAPbouiCOM.ItemEvent With {.FormUID = oForm.UniqueID, .FormType = oForm.Type, .FormTypeCount = oForm.TypeCount, .ItemUID = ItemUID, .EventType = EventType, .BeforeAction = BeforeAction, .CharPressed = CharPressed}
         Dim bubble As Boolean = True
-        For Each beforeAction As Boolean In {True, False}
-            If Before.HasValue AndAlso Before.Value <> beforeAction Then Continue For
-            If Not bubble Then Exit For
-            Dim oEvent As New ItemEvent With {.FormUID = oForm.UniqueID, .FormType = oForm.Type, .FormTypeCount = oForm.TypeCount, .ItemUID = ItemUID, .EventType = EventType, .BeforeAction = beforeAction, .CharPressed = CharPressed}
-            RaiseEvent ItemEvent(oForm.UniqueID, oEvent, bubble)
-        Next
+        RaiseEvent ItemEvent(oForm.UniqueID, oEvent, bubble)
         Return bubble
     End Function
 
