@@ -118,7 +118,7 @@ Public Class Cfrm_ARInv
                                 oEWBCombo = oform1.Items.Item("U_ADFLG").Specific ''Auto Delivery Flag
                                 ' This runs for every press of button 1 in any mode, before the
                                 ' mode is checked.
-                                oEWBCombo.Select("Y", SAPbouiCOM.BoSearchKey.psk_Index)
+                                oEWBCombo.Select("Y", SAPbouiCOM.BoSearchKey.psk_ByValue)
 
                                 ' The flag is reset on every press so that a "Yes" given for an
                                 ' earlier document does not trigger generation for this one.
@@ -210,6 +210,7 @@ Public Class Cfrm_ARInv
                                         SBO_Application.StatusBar.SetText("E-Waybill Cancellation Process possible Within 24 hours Only", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                                         BubbleEvent = False : Exit Sub
                                     End If
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rsdatediff)
                                     UpdateStatus = CancelEWaybillNo()
                                     If UpdateStatus <> "" Then
                                         SBO_Application.StatusBar.SetText("E-Waybill Cancel Status:" + UpdateStatus, SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
@@ -515,12 +516,16 @@ Public Class Cfrm_ARInv
                     End If
                 End If
             End If
-            ' Both branches set the result to True. Only an exception returns False, and only then
-            ' does the caller show the service-problem message.
+            ' Only a stored bill number returns True. A refusal, a missing setup or invoice row, or
+            ' an exception returns False, and the caller then shows the service-problem message.
             If StrFinalResult = "success" Then
 
                 StrFinalResult = "EWaybill Generated  Successfully!!"
                 SBO_Application.MessageBox("E-Waybill Generated Successfully!!")
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
                 GenerateEWaybillNo = True
 
             Else
@@ -530,15 +535,17 @@ Public Class Cfrm_ARInv
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
 
-                GenerateEWaybillNo = True
+                GenerateEWaybillNo = False
             End If
         Catch ex As Exception
+            RESULT = ex.Message.Trim
             stResult = "update OINV set U_WBEMsg='" & RESULT & "' where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"
             rs2.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
             GenerateEWaybillNo = False
         End Try
 
@@ -592,11 +599,13 @@ Public Class Cfrm_ARInv
 
 
         Catch ex As Exception
+            RESULT = ex.Message.Trim
             rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
             UpdateEWaybillNo = RESULT
 
         End Try
@@ -652,11 +661,13 @@ Public Class Cfrm_ARInv
 
 
         Catch ex As Exception
+            RESULT = ex.Message.Trim
             rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
 
             CancelEWaybillNo = RESULT
 
@@ -693,8 +704,8 @@ Public Class Cfrm_ARInv
                 FinalResult = FinalResult & ("""doc_dt"": """ + rs5.Fields.Item("doc_dt").Value.ToString + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""from_gstin"": """ + rs5.Fields.Item("from_gstin").Value.ToString + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""from_tdr_name"": """ + rs5.Fields.Item("from_tdr_name").Value.ToString + """,") & System.Environment.NewLine
-                ' Only commas are replaced by spaces. Quotes, backslashes and other characters in
-                ' ERP data go into the JSON unchanged.
+                ' Commas are replaced by spaces. In the customer's name and address, backslashes and
+                ' quotes are escaped too; other characters in ERP data go into the JSON unchanged.
                 FinalResult = FinalResult & ("""from_addr1"": """ + rs5.Fields.Item("from_addr1").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""from_addr2"": """ + rs5.Fields.Item("from_addr2").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""from_place"": """ + rs5.Fields.Item("from_place").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
@@ -703,9 +714,9 @@ Public Class Cfrm_ARInv
                 FinalResult = FinalResult & ("""bill_from_state_code"": """ + rs5.Fields.Item("bill_from_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
 
                 FinalResult = FinalResult & ("""to_gstin"": """ + rs5.Fields.Item("to_gstin").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_tdr_name"": """ + rs5.Fields.Item("to_tdr_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_addr1"": """ + rs5.Fields.Item("to_addr1").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_addr2"": """ + rs5.Fields.Item("to_addr2").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_tdr_name"": """ + rs5.Fields.Item("to_tdr_name").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_addr1"": """ + rs5.Fields.Item("to_addr1").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_addr2"": """ + rs5.Fields.Item("to_addr2").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""to_place"": """ + rs5.Fields.Item("to_place").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""to_pincode"": """ + rs5.Fields.Item("to_pincode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""to_state_code"": """ + rs5.Fields.Item("to_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
@@ -732,7 +743,7 @@ Public Class Cfrm_ARInv
                 FinalResult = FinalResult & ("""transaction_type"":1,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""dispatch_from_gstn"": """ + rs5.Fields.Item("dispatch_from_gstn").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""ship_to_gstn"": """ + rs5.Fields.Item("ship_to_gstn").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""ship_to_trade_name"": """ + rs5.Fields.Item("ship_to_trade_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""ship_to_trade_name"": """ + rs5.Fields.Item("ship_to_trade_name").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""other_value"": """ + rs5.Fields.Item("other_value").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""sum_cess_non_advol_value"": 0,") & System.Environment.NewLine
 

@@ -171,6 +171,10 @@ Public Class Cfrm_DataInt_CreateFields
             muc_ParentAddon.SBO_Application.MessageBox(exc.Message, 1, "Ok", "", "")
         Catch ex As Exception
             muc_ParentAddon.SBO_Application.StatusBar.SetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        Finally
+            ' A failed Add or an exception leaves the last metadata object alive; it is released
+            ' here, as only one may be alive.
+            If Not AddFields AndAlso Not IsNothing(objUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objUserFieldsMD)
         End Try
     End Function
 

@@ -71,6 +71,9 @@ Public Class Cfrm_DataInt_CreateTables
         Catch ex As Exception
             muc_ParentAddon.SBO_Application.MessageBox(ex.Message, 1, "Ok", "", "")
 
+        Finally
+            ' A failed Add or an exception leaves the metadata object alive; it is released here.
+            If Not AddTables AndAlso Not IsNothing(objUserTable) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objUserTable)
         End Try
     End Function
 

@@ -59,6 +59,7 @@ Public Class Integration_Modules
 
                     StartFlg = 1
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                    oUserFieldsMD = Nothing
 
                     Dim oCTables As Cfrm_DataInt_CreateTables = New Cfrm_DataInt_CreateTables(Me)
                     ' Auto-refresh is off only while each object group is created and is switched
@@ -109,6 +110,7 @@ Public Class Integration_Modules
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
 
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                        oUserFieldsMD = Nothing
 
                         Dim oCTables As Cfrm_DataInt_CreateTables = New Cfrm_DataInt_CreateTables(Me)
                         SBO_Application.MetadataAutoRefresh = False
@@ -134,9 +136,11 @@ Public Class Integration_Modules
                 End If
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ' oUserFieldsMD is Nothing once released before setup, and oRecordSet when no query ran
+            ' (Cancel on a first start).
+            If Not IsNothing(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            If Not IsNothing(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
 
             ' Runs on every start, whether or not setup ran.
             AddMenuItems()
@@ -241,9 +245,9 @@ Public Class Integration_Modules
                     System.Windows.Forms.Application.Exit()
                 Case SAPbouiCOM.BoAppEventTypes.aet_ShutDown
                     ' Closes every client form whose UniqueID belongs to a form this add-on has
-                    ' open, then exits. The walk goes from the last position down, as closing a
-                    ' form shifts the positions after it.
-                    For CloseRowIDIndex = SBO_Application.Forms.Count To 1 Step -1
+                    ' open, then exits. Positions count from 0; the walk goes from the last one down,
+                    ' as closing a form shifts the positions after it.
+                    For CloseRowIDIndex = SBO_Application.Forms.Count - 1 To 0 Step -1
                         For Each sboForm As SBO_Form In col_SBOFormsOpened
                             If sboForm.UniqueID = SBO_Application.Forms.Item(CloseRowIDIndex).UniqueID Then
                                 SBO_Application.Forms.Item(CloseRowIDIndex).Close()

@@ -43,12 +43,12 @@ Public Class Test2
             ' An empty reply, or one whose first part has no colon, gives back an empty string,
             ' because the exception is swallowed.
             If data.Length > 0 Then
-                data.Trim("}"c)
+                data = data.Trim("}"c)
                 finalvalue = data.Split(",")
                 final_val = finalvalue(0)
                 finalvalue2 = final_val.Split(":")
                 ' Only the value of the first key in the reply is kept, with its quotes stripped:
-                ' {"token":"abc","x":1} splits to {"token":"abc", then to "abc", giving abc.
+                ' {"token":"abc"} trims to {"token":"abc", splits to "abc", giving abc.
                 final_val = finalvalue2(1).Trim(Chr(34))
             End If
             Return final_val

@@ -3,12 +3,15 @@
 ' API objects are plain objects; the VB compiler takes this source type over mscorlib's.
 Namespace Global.System.Runtime.InteropServices
     Friend Class Marshal
+        Private Shared ReadOnly Released As New HashSet(Of Object)
+
         ''' <summary>
-        ''' Throws for Nothing, as the framework does; a plain object has no COM references to
-        ''' release, so 0 is left.
+        ''' Throws for Nothing, and for an object released before, as the framework does; a plain
+        ''' object has no COM references to release, so 0 is left.
         ''' </summary>
         Public Shared Function ReleaseComObject(ByVal o As Object) As Integer
             If o Is Nothing Then Throw New ArgumentNullException("o")
+            If Not Released.Add(o) Then Throw New InvalidComObjectException("COM object that has been separated from its underlying RCW cannot be used.")
             Return 0
         End Function
     End Class

@@ -26,7 +26,8 @@ Public Class EwayBillTests
         Using service As New Service
             Dim database = NewCompany(service.Port)
             Sql(database, "update CRD1 set GSTRegnNo = '33ABC'")
-            AddOn(database, AddInvoice)
+            Dim session = AddOn(database, AddInvoice)
+            Assert.Contains("There is a problem in E-Waybill Generation Due to service!!", session.Output)
             Assert.Equal("", Sql(database, "select U_WayBillNo from OINV"))
             Assert.Contains("The to GSTIN '33ABC' has not 15 characters", Sql(database, "select U_WBEMsg from OINV"))
         End Using

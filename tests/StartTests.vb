@@ -34,6 +34,7 @@ Public Class StartTests
         Dim session = AddOn(database, "2")
         Assert.True(session.Exited)
         Assert.Contains("To create Tables and UDO's press OK Button", session.Output)
+        Assert.DoesNotContain("Exception", session.Output)
         Assert.Equal("", Sql(database, "select name from sqlite_master where name = '@JALBENEX_INTCONFIG'"))
     End Sub
 
@@ -48,6 +49,7 @@ Public Class StartTests
         Assert.Equal("0", Sql(database, "select count(*) from [@JALBENEX_INTCONFIG]"))
 
         session = AddOn(database, "1")
+        Assert.DoesNotContain("Exception", session.Output)
         Assert.Equal("1", Sql(database, "select count(*) from [@JALBENEX_INTCONFIG]"))
     End Sub
 

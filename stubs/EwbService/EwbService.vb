@@ -97,10 +97,9 @@ Module EwbService
                 Status = 401
                 Return New JObject From {{"error", "The login needs a user, a password and an API user"}}
             End If
-            ' The token comes first, as the add-on keeps the first key's value.
             Dim token As String = Guid.NewGuid().ToString("N")
             Tokens.Add(token)
-            Return New JObject From {{"token", token}, {"expires_in", 21600}}
+            Return New JObject From {{"token", token}}
         End If
         If Not Request.Query.ContainsKey("token") OrElse Not Tokens.Contains(Request.Query("token")) Then
             Status = 401

@@ -35,7 +35,7 @@ Public Class Forms
     End Property
 
     ''' <summary>
-    ''' A form by its UniqueID, or by its position counted from 1.
+    ''' A form by its UniqueID, or by its position counted from 0, as the client counts.
     ''' </summary>
     Public Function Item(ByVal Index As Object) As Form
         If TypeOf Index Is String Then
@@ -43,7 +43,7 @@ Public Class Forms
             If oForm Is Nothing Then Throw New ArgumentException("Form " & CStr(Index) & " not found")
             Return oForm
         End If
-        Return m_Forms(CInt(Index) - 1)
+        Return m_Forms(CInt(Index))
     End Function
 
     Public ReadOnly Property ActiveForm As Form
@@ -236,10 +236,11 @@ Public Class ComboBox
     Friend ReadOnly ValidValues As New List(Of String)
 
     ''' <summary>
-    ''' Picks the value given, or, with psk_Index and a number, the entry at that position.
+    ''' Picks the value given, or, with psk_Index, the entry at that position; a position that is
+    ''' not a number throws, as the client does.
     ''' </summary>
     Public Sub [Select](ByVal SearchKey As Object, Optional ByVal SearchType As BoSearchKey = BoSearchKey.psk_ByValue)
-        If SearchType = BoSearchKey.psk_Index AndAlso IsNumeric(SearchKey) Then
+        If SearchType = BoSearchKey.psk_Index Then
             Value = ValidValues(CInt(SearchKey))
         Else
             Value = CStr(SearchKey)
