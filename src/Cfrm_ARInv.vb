@@ -522,21 +522,17 @@ Public Class Cfrm_ARInv
 
                 StrFinalResult = "EWaybill Generated  Successfully!!"
                 SBO_Application.MessageBox("E-Waybill Generated Successfully!!")
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
                 GenerateEWaybillNo = True
 
             Else
                 stResult = ""
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
 
                 GenerateEWaybillNo = False
             End If
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
         Catch ex As Exception
             RESULT = ex.Message.Trim
             stResult = "update OINV set U_WBEMsg='" & RESULT & "' where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"
