@@ -374,9 +374,9 @@ Public Class Cfrm_ARInv
     Public Function generateEwaybill(ByVal loginurl As String, ByVal ewayusername As String, ByVal ewaypassword As String, ByVal ewayauthousername As String, ByVal ewayauthopassword As String, ByVal generateurl As String) As String
         Dim Result As String
 
-        Dim test1 As Test2 = Nothing
+        Dim ewbClient As EwaybillClient = Nothing
 
-        test1 = New Test2()
+        ewbClient = New EwaybillClient()
 
         Dim authoStr As String
         Dim authoUrl As String
@@ -393,12 +393,12 @@ Public Class Cfrm_ARInv
         ' encoded, then passed to the login call.
         authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
 
-        cookievalue2 = test1.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        cookievalue2 = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
         ' Whatever the login call returns is appended unchanged to the action URL.
         authoUrl = generateurl & cookievalue2
 
         datavalue = jsonresult("A")
-        Result = test1.generateEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
+        Result = ewbClient.generateEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
 
         Return Result
     End Function
@@ -406,9 +406,9 @@ Public Class Cfrm_ARInv
     Public Function Update(ByVal loginurl As String, ByVal ewayusername As String, ByVal ewaypassword As String, ByVal ewayauthousername As String, ByVal ewayauthopassword As String, ByVal Updateurl As String) As String
         Dim Result As String
 
-        Dim test1 As Test2 = Nothing
+        Dim ewbClient As EwaybillClient = Nothing
 
-        test1 = New Test2()
+        ewbClient = New EwaybillClient()
 
         Dim authoStr As String
         Dim authoUrl As String
@@ -421,11 +421,11 @@ Public Class Cfrm_ARInv
         Dim authoStröinv As String = ewayauthousername & ":" & ewayauthopassword
         authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
 
-        cookievalue2 = test1.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        cookievalue2 = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
         authoUrl = Updateurl & cookievalue2
 
         datavalue = jsonresult("U")
-        Result = test1.UpdateEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
+        Result = ewbClient.UpdateEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
 
         Return Result
     End Function
@@ -433,9 +433,9 @@ Public Class Cfrm_ARInv
     Public Function Cancel(ByVal loginurl As String, ByVal ewayusername As String, ByVal ewaypassword As String, ByVal ewayauthousername As String, ByVal ewayauthopassword As String, ByVal Cancelurl As String) As String
         Dim Result As String
         Dim authourl1 As String
-        Dim test1 As Test2 = Nothing
+        Dim ewbClient As EwaybillClient = Nothing
 
-        test1 = New Test2()
+        ewbClient = New EwaybillClient()
 
         Dim authoStr As String
         Dim authoUrl As String
@@ -446,11 +446,11 @@ Public Class Cfrm_ARInv
 
         Dim authoStröinv As String = ewayauthousername & ":" & ewayauthopassword
         authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
-        cookievalue2 = test1.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        cookievalue2 = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
         authoUrl = Cancelurl & cookievalue2
 
         datavalue = jsonresult("C")
-        Result = test1.CancelEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
+        Result = ewbClient.CancelEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
 
         Return Result
     End Function

@@ -1,7 +1,7 @@
 ' Stand-in for the e-way bill web service, which can't be reached from here: a small working
 ' replacement on 127.0.0.1 at the port given as its argument, written from the add-on's calls in
-' Test2 and the reply classes. It logs in, issues e-way bills and keeps them while it runs, updates
-' their vehicle and cancels them; each request is printed as a line.
+' EwaybillClient and the reply classes. It logs in, issues e-way bills and keeps them while it
+' runs, updates their vehicle and cancels them; each request is printed as a line.
 Imports System.IO
 Imports System.Net
 Imports Newtonsoft.Json.Linq

@@ -7,7 +7,7 @@ Imports Newtonsoft.Json
 ''' <summary>
 ''' Posts e-way bill requests and turns each reply into a prefixed result string.
 ''' </summary>
-Public Class Test2
+Public Class EwaybillClient
     Public dataString As String
     ''' <summary>
     ''' Fetches an access value from the service with basic authentication.
@@ -88,31 +88,31 @@ Public Class Test2
             dataString = sr.ReadToEnd
 
 
-            Dim wipo As RootObject
+            Dim reply As RootObject
 
 
-            wipo = JsonConvert.DeserializeObject(Of RootObject)(dataString)
+            reply = JsonConvert.DeserializeObject(Of RootObject)(dataString)
 
 
-            If Not IsNothing(wipo) Then
+            If Not IsNothing(reply) Then
                 ' Error entries are read only when the success list is absent; an empty success
                 ' list returns an empty result.
-                If Not IsNothing(wipo.responseObject.ewb_sucs_docs) Then
-                    If wipo.responseObject.ewb_sucs_docs.Count > 0 Then
-                        If Not IsNothing(wipo.responseObject.ewb_sucs_docs(0).ewb_no) Then
-                            RESULT = "EwayBil:" + wipo.responseObject.ewb_sucs_docs(0).ewb_no.ToString()
+                If Not IsNothing(reply.responseObject.ewb_sucs_docs) Then
+                    If reply.responseObject.ewb_sucs_docs.Count > 0 Then
+                        If Not IsNothing(reply.responseObject.ewb_sucs_docs(0).ewb_no) Then
+                            RESULT = "EwayBil:" + reply.responseObject.ewb_sucs_docs(0).ewb_no.ToString()
                         Else
-                            RESULT = "EwayBil:" + wipo.responseObject.ewb_sucs_docs(0).errors.ToString()
+                            RESULT = "EwayBil:" + reply.responseObject.ewb_sucs_docs(0).errors.ToString()
                         End If
 
                     End If
 
 
                 Else
-                    If Not IsNothing(wipo.responseObject.ewb_err_docs) Then
-                        If wipo.responseObject.ewb_err_docs.Count > 0 Then
+                    If Not IsNothing(reply.responseObject.ewb_err_docs) Then
+                        If reply.responseObject.ewb_err_docs.Count > 0 Then
                             ' Mid is 1-based, so this keeps the first 200 characters.
-                            RESULT = "Error Message:" + Mid(wipo.responseObject.ewb_err_docs(0).asp_err_msgs(0).ToString(), 1, 200)
+                            RESULT = "Error Message:" + Mid(reply.responseObject.ewb_err_docs(0).asp_err_msgs(0).ToString(), 1, 200)
 
                         End If
                     End If
@@ -158,17 +158,17 @@ Public Class Test2
             dataString = sr.ReadToEnd
 
 
-            Dim wipo As UpdateRootObject
+            Dim reply As UpdateRootObject
 
 
-            wipo = JsonConvert.DeserializeObject(Of UpdateRootObject)(dataString)
+            reply = JsonConvert.DeserializeObject(Of UpdateRootObject)(dataString)
 
-            If Not IsNothing(wipo) Then
+            If Not IsNothing(reply) Then
 
-                If Not wipo.responseObject.vehicleUpdateDetails Is Nothing Then
-                    If wipo.responseObject.vehicleUpdateDetails.Count > 0 Then
+                If Not reply.responseObject.vehicleUpdateDetails Is Nothing Then
+                    If reply.responseObject.vehicleUpdateDetails.Count > 0 Then
 
-                        RESULT = "EwayBilU:" + wipo.responseObject.vehicleUpdateDetails(0).statusDesc.ToString() + ""
+                        RESULT = "EwayBilU:" + reply.responseObject.vehicleUpdateDetails(0).statusDesc.ToString() + ""
 
                     End If
                 End If
@@ -212,16 +212,16 @@ Public Class Test2
             dataString = sr.ReadToEnd
 
 
-            Dim wipo As cancelRootObject
+            Dim reply As cancelRootObject
 
 
-            wipo = JsonConvert.DeserializeObject(Of cancelRootObject)(dataString)
+            reply = JsonConvert.DeserializeObject(Of cancelRootObject)(dataString)
 
-            If Not wipo Is Nothing Then
-                If Not wipo.responseObject.ewbDocDetails Is Nothing Then
-                    If wipo.responseObject.ewbDocDetails.Count > 0 Then
+            If Not reply Is Nothing Then
+                If Not reply.responseObject.ewbDocDetails Is Nothing Then
+                    If reply.responseObject.ewbDocDetails.Count > 0 Then
 
-                        RESULT = "EwayBilC:" + wipo.responseObject.ewbDocDetails(0).status.ToString + ""
+                        RESULT = "EwayBilC:" + reply.responseObject.ewbDocDetails(0).status.ToString + ""
 
                     End If
                 End If
