@@ -294,7 +294,7 @@ Public Class Cfrm_ARInv
         End Try
     End Sub
 
-    Private Function newmethodUpdate() As String
+    Private Function UpdatePayload() As String
         Dim FinalResult As String = ""
 
         If rs5.RecordCount > 0 Then
@@ -336,7 +336,7 @@ Public Class Cfrm_ARInv
         Return FinalResult
     End Function
 
-    Private Function NewMethodCancel() As String
+    Private Function CancelPayload() As String
         Dim FinalResult As String = ""
 
         If rs5.RecordCount > 0 Then
@@ -671,7 +671,7 @@ Public Class Cfrm_ARInv
 
     End Function
 
-    Private Function NewMethod() As String
+    Private Function GeneratePayload() As String
         Dim FinalResult As String = ""
         ' Each rs5 row is one invoice line. The header fields are taken from rs and from the first
         ' row only. Every row becomes one item, and the closing brackets are written after the
@@ -783,11 +783,11 @@ Public Class Cfrm_ARInv
 
         ' Any Type other than "A" or "U" builds the cancel payload.
         If Type = "A" Then
-            jsonresult = NewMethod()
+            jsonresult = GeneratePayload()
         ElseIf Type = "U" Then
-            jsonresult = newmethodUpdate()
+            jsonresult = UpdatePayload()
         Else
-            jsonresult = NewMethodCancel()
+            jsonresult = CancelPayload()
         End If
 
     End Function
