@@ -8,7 +8,7 @@ Imports Integration_Enums
 Public Class Cfrm_ARInv
     Inherits SBO_Form
 
-    Private rs, rs2, rs5, rs22, rsdatediff As SAPbobsCOM.Recordset
+    Private rsSetup, rsWriteBack, rsInvoice, rsGstin, rsdatediff As SAPbobsCOM.Recordset
     Private DocTypes As String
     Private oDBDataSource, oDBDataSource1 As SAPbouiCOM.DBDataSource
     Private oItemRef3, newbuttonitem, newbuttonitem1 As SAPbouiCOM.Item
@@ -297,21 +297,21 @@ Public Class Cfrm_ARInv
     Private Function UpdatePayload() As String
         Dim FinalResult As String = ""
 
-        If rs5.RecordCount > 0 Then
+        If rsInvoice.RecordCount > 0 Then
             FinalResult = FinalResult & ("{") & System.Environment.NewLine
             FinalResult = FinalResult & ("""action"":""EWB_UPDVEH"",") & System.Environment.NewLine
-            ' bp_id comes from the setup row in rs and the bill number from rs5's current row.
-            ' Both recordsets must be live when this runs.
-            FinalResult = FinalResult & ("""bpId"":""" + rs.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
+            ' bp_id comes from the setup row in rsSetup and the bill number from rsInvoice's current
+            ' row. Both recordsets must be live when this runs.
+            FinalResult = FinalResult & ("""bpId"":""" + rsSetup.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
             FinalResult = FinalResult & ("""dist"":""ERP"",") & System.Environment.NewLine
 
             FinalResult = FinalResult & ("""ewbs"":[") & System.Environment.NewLine
-            FinalResult = FinalResult & (" """ & rs5.Fields.Item("U_WayBillNo").Value.ToString + """") & System.Environment.NewLine
+            FinalResult = FinalResult & (" """ & rsInvoice.Fields.Item("U_WayBillNo").Value.ToString + """") & System.Environment.NewLine
             FinalResult = FinalResult & ("],") & System.Environment.NewLine
 
 
-            FinalResult = FinalResult & ("""frmPlace"":""" + rs5.Fields.Item("from_tdr_name").Value.ToString + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""frmStateCd"":""" + rs5.Fields.Item("from_state_code").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""frmPlace"":""" + rsInvoice.Fields.Item("from_tdr_name").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""frmStateCd"":""" + rsInvoice.Fields.Item("from_state_code").Value.ToString + """,") & System.Environment.NewLine
 
             FinalResult = FinalResult & ("""transId"":"""",") & System.Environment.NewLine
             ' The update always sends transport mode 1. Transporter name, document and distance
@@ -321,11 +321,11 @@ Public Class Cfrm_ARInv
             FinalResult = FinalResult & ("""transName"":"""",") & System.Environment.NewLine
             FinalResult = FinalResult & ("""transDocNo"":"""",") & System.Environment.NewLine
             FinalResult = FinalResult & ("""transDocDt"":"""",") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""vehicleNo"":""" + rs5.Fields.Item("vehicle_no").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""vehicleNo"":""" + rsInvoice.Fields.Item("vehicle_no").Value.ToString + """,") & System.Environment.NewLine
             FinalResult = FinalResult & ("""remDist"":"""",") & System.Environment.NewLine
             ' U_URsnCode is selected by all three invoice queries, so the update payload can be
             ' built from any of them.
-            FinalResult = FinalResult & ("""rsnCode"":""" + rs5.Fields.Item("U_URsnCode").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""rsnCode"":""" + rsInvoice.Fields.Item("U_URsnCode").Value.ToString + """,") & System.Environment.NewLine
             FinalResult = FinalResult & ("""rmrk"":""Update"",") & System.Environment.NewLine
 
             FinalResult = FinalResult & ("""truckDriverNo"":""""") & System.Environment.NewLine
@@ -339,13 +339,13 @@ Public Class Cfrm_ARInv
     Private Function CancelPayload() As String
         Dim FinalResult As String = ""
 
-        If rs5.RecordCount > 0 Then
+        If rsInvoice.RecordCount > 0 Then
             FinalResult = FinalResult & ("{") & System.Environment.NewLine
             FinalResult = FinalResult & ("""action"":""EWB_CANCEL"",") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""bpId"":""" + rs.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""bpId"":""" + rsSetup.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
             FinalResult = FinalResult & ("""dist"":"""",") & System.Environment.NewLine
             FinalResult = FinalResult & ("""ewbs"": [") & System.Environment.NewLine
-            FinalResult = FinalResult & (" """ & rs5.Fields.Item("U_WayBillNo").Value.ToString + """") & System.Environment.NewLine
+            FinalResult = FinalResult & (" """ & rsInvoice.Fields.Item("U_WayBillNo").Value.ToString + """") & System.Environment.NewLine
             FinalResult = FinalResult & ("],") & System.Environment.NewLine
             FinalResult = FinalResult & ("""frmPlace"":"""",") & System.Environment.NewLine
             FinalResult = FinalResult & ("""frmStateCd"":"""",") & System.Environment.NewLine
@@ -354,8 +354,8 @@ Public Class Cfrm_ARInv
             FinalResult = FinalResult & ("""rmrk"":""Cancel"",") & System.Environment.NewLine
             ' U_RsnCode is selected only by the cancel query (a.U_RsnCode). Reached from any other
             ' query, this line fails, so jsonresult("C") must only run after CancelEWaybillNo has
-            ' filled rs5.
-            FinalResult = FinalResult & ("""rsnCode"": """ + rs5.Fields.Item("U_RsnCode").Value.ToString + """,") & System.Environment.NewLine
+            ' filled rsInvoice.
+            FinalResult = FinalResult & ("""rsnCode"": """ + rsInvoice.Fields.Item("U_RsnCode").Value.ToString + """,") & System.Environment.NewLine
             FinalResult = FinalResult & ("""source"":"""",") & System.Environment.NewLine
             FinalResult = FinalResult & ("""toDate"":"""",") & System.Environment.NewLine
             FinalResult = FinalResult & ("""transDocDt"":"""",") & System.Environment.NewLine
@@ -458,10 +458,10 @@ Public Class Cfrm_ARInv
     Private Function GenerateEWaybillNo() As Boolean
         Dim stResult As String
         Try
-            rs = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs5 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs2 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs22 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsSetup = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsInvoice = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsWriteBack = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsGstin = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
 
             Dim StrFinalResult As String = ""
@@ -474,29 +474,29 @@ Public Class Cfrm_ARInv
             ' locations with different GSTINs are still keyed by this single value.
             Sqlstring = "select c.GSTRegnNo 'from_gstin' from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
 
-            rs22.DoQuery(Sqlstring)
+            rsGstin.DoQuery(Sqlstring)
             ' Only column 0 of the first row is read. The inner joins drop lines without a
             ' location or without a ship-to ('S') address matching ShipToCode.
-            cardcode123 = rs22.Fields.Item(0).Value
+            cardcode123 = rsGstin.Fields.Item(0).Value
 
             ' TOP 1 without ORDER BY returns an arbitrary row if several setup rows share the same
             ' GSTIN.
             Sqlstring = "select  top 1 U_doc_cat as doc_cat, u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWGURL from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
-            rs.DoQuery(Sqlstring)
-            If rs.RecordCount > 0 Then
+            rsSetup.DoQuery(Sqlstring)
+            If rsSetup.RecordCount > 0 Then
                 Dim sql As String
                 ' One row per invoice line. It repeats the header columns and adds per-line
                 ' product, HSN, quantity and tax rate. Tax codes not listed in a CASE map to '0'.
                 ' crt and srt use the same mapping. A missing customer GSTIN falls back to 'URP'.
                 ' Addresses are cut to 120 characters. doc_dt uses style 105 (dd-mm-yyyy).
                 sql = "Select 1 'sub_suply_typ','INV' 'doc_typ',a.docnum  'doc_no',CONVERT(VARCHAR(10), a.Docdate, 105) 'doc_dt',c.GSTRegnNo 'from_gstin',cast(c.Location as varchar(100)) 'from_tdr_name',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr1',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr2',cast(c.Location as varchar(50)) 'from_place',isnull(c.ZipCode,'')  'from_pincode',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'from_state_code',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'bill_from_state_code',isnull(d.GSTRegnNo,'URP') 'to_gstin',cast(a.CardName as varchar(100)) 'to_tdr_name',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr1',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr2',cast((select Name  from OCST where Code=d.State and GSTCode IS not NUll) as varchar(50)) 'to_place',isnull(d.ZipCode,'') 'to_pincode',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'to_state_code',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'bill_to_state_code',a.DocTotal 'val','1' 'trans_mode','' 'trans_dist','' 'trans_name','' 'trans_id','' 'trans_doc_no','' 'trans_doc_dt',a.U_VehicleNo 'vehicle_no','' 'erp_ref_id','' 'item_no',cast(b.Dscription as varchar(100)) 'product_name',cast(b.Dscription as varchar(100)) 'desc',(select ChapterID  from OCHP where AbsEntry=(select ChapterID  from OITM where ItemCode=b.ItemCode)) 'hsn_sc',b.Quantity 'qty',(select SalUnitMsr from OITM where itemcode=b.Itemcode) 'uqc',case when b.taxcode='IGST0' then '0' when b.taxcode='SIGST12' then '12' when b.taxcode='SIGST18' then '18' when b.taxcode='SIGST-AP' then '28'  else '0' end  'irt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'crt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'srt','0.00' 'csrt',cast(b.Vatsum as decimal(19,2)) 'taxval','0.00' 'cess_non_advol_value','0.00' 'sum_camt','0.00' 'sum_samt','0.00' 'sum_iamt','0.00' 'sum_csamt','' 'description','0.00' 'cess_non_advol_value','O' 'suply_typ','' 'erp_ref_addr','' 'transaction_type',c.GSTRegnNo 'dispatch_from_gstn',cast(c.Location as varchar(100)) 'dispatch_from_trade_name',d.GSTRegnNo 'ship_to_gstn',cast(a.CardName as varchar(100)) 'ship_to_trade_name','0.00' 'other_value','0.00' 'sum_cess_non_advol_value',isnull(U_WayBillNo,'') 'U_WayBillNo',CANCELED,U_CStatus,U_URsnCode,Comments,a.CreateDate  from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
-                rs5.DoQuery(sql)
-                If rs5.RecordCount > 0 Then
+                rsInvoice.DoQuery(sql)
+                If rsInvoice.RecordCount > 0 Then
 
-                    ' generateEwaybill calls jsonresult("A"), which reads the shared fields rs and
-                    ' rs5. Both must be queried and positioned on their first rows before this
-                    ' call.
-                    ServiceResult = generateEwaybill(rs.Fields.Item("LoginURL").Value, rs.Fields.Item("U_EWUName").Value, rs.Fields.Item("U_EWPWD").Value, rs.Fields.Item("U_EWAUName").Value, rs.Fields.Item("U_EWAUPWD").Value, rs.Fields.Item("U_EWGURL").Value)
+                    ' generateEwaybill calls jsonresult("A"), which reads the shared fields rsSetup
+                    ' and rsInvoice. Both must be queried and positioned on their first rows before
+                    ' this call.
+                    ServiceResult = generateEwaybill(rsSetup.Fields.Item("LoginURL").Value, rsSetup.Fields.Item("U_EWUName").Value, rsSetup.Fields.Item("U_EWPWD").Value, rsSetup.Fields.Item("U_EWAUName").Value, rsSetup.Fields.Item("U_EWAUPWD").Value, rsSetup.Fields.Item("U_EWGURL").Value)
 
                     ' Success is recognised only by the "EwayBil:" marker in the reply. The marker
                     ' is stripped and the rest is stored as the bill number. Any other reply is
@@ -506,12 +506,12 @@ Public Class Cfrm_ARInv
                         ' invoices share a number, the newest one is the one read and written.
                         stResult = "update OINV set U_WayBillNo=" & ServiceResult.Replace("EwayBil:", "") & " where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"""
 
-                        rs2.DoQuery("update OINV set U_WayBillNo='" & SqlEscape(ServiceResult.Replace("EwayBil:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+                        rsWriteBack.DoQuery("update OINV set U_WayBillNo='" & SqlEscape(ServiceResult.Replace("EwayBil:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
                         StrFinalResult = "success"
                     Else
                         stResult = "update OINV set U_WBEMsg='" & ServiceResult.Replace("Error Message:", "") & "' where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"
-                        rs2.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(ServiceResult.Replace("Error Message:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+                        rsWriteBack.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(ServiceResult.Replace("Error Message:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
                     End If
                 End If
@@ -529,19 +529,19 @@ Public Class Cfrm_ARInv
 
                 GenerateEWaybillNo = False
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsSetup)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsWriteBack)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsInvoice)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsGstin)
         Catch ex As Exception
             RESULT = ex.Message.Trim
             stResult = "update OINV set U_WBEMsg='" & RESULT & "' where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"
-            rs2.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+            rsWriteBack.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsSetup)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsWriteBack)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsInvoice)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsGstin)
             GenerateEWaybillNo = False
         End Try
 
@@ -552,42 +552,42 @@ Public Class Cfrm_ARInv
             Dim cardcode123 As String
             Dim authoStr As String = ""
 
-            rs = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs5 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs2 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs22 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsSetup = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsInvoice = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsWriteBack = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsGstin = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim Sqlstring1 As String = ""
             Dim Sqlstring2 As String = ""
 
 
             Sqlstring1 = "select c.GSTRegnNo 'from_gstin' from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
-            rs22.DoQuery(Sqlstring1)
-            cardcode123 = rs22.Fields.Item(0).Value
+            rsGstin.DoQuery(Sqlstring1)
+            cardcode123 = rsGstin.Fields.Item(0).Value
 
             Sqlstring2 = "select  top 1  u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWUUrl from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
-            rs.DoQuery(Sqlstring2)
-            If rs.RecordCount > 0 Then
+            rsSetup.DoQuery(Sqlstring2)
+            If rsSetup.RecordCount > 0 Then
                 Dim sql As String
                 sql = "Select 1 'sub_suply_typ','INV' 'doc_typ',a.docnum  'doc_no',CONVERT(VARCHAR(10), a.Docdate, 105) 'doc_dt',c.GSTRegnNo 'from_gstin',cast(c.Location as varchar(100)) 'from_tdr_name',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr1',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr2',cast(c.Location as varchar(50)) 'from_place',isnull(c.ZipCode,'')  'from_pincode',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'from_state_code',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'bill_from_state_code',isnull(d.GSTRegnNo,'URP') 'to_gstin',cast(a.CardName as varchar(100)) 'to_tdr_name',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr1',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr2',cast((select Name  from OCST where Code=d.State and GSTCode IS not NUll) as varchar(50)) 'to_place',isnull(d.ZipCode,'') 'to_pincode',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'to_state_code',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'bill_to_state_code',a.DocTotal 'val','' 'trans_mode','' 'trans_dist',cast(a.U_TransporterName as varchar(100))    'trans_name',a.U_TransCode 'trans_id','' 'trans_doc_no','' 'trans_doc_dt',a.U_VehicleNo 'vehicle_no','' 'erp_ref_id','' 'item_no',cast(b.Dscription as varchar(100)) 'product_name',cast(b.Dscription as varchar(100)) 'desc',(select ChapterID  from OCHP where AbsEntry=(select ChapterID  from OITM where ItemCode=b.ItemCode)) 'hsn_sc',b.Quantity 'qty',(select SalUnitMsr from OITM where itemcode=b.Itemcode) 'uqc',case when b.taxcode='IGST0' then '0' when b.taxcode='SIGST12' then '12' when b.taxcode='SIGST18' then '18' when b.taxcode='SIGST-AP' then '28'  else '0' end  'irt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'crt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'srt','0.00' 'csrt',cast(b.Vatsum as decimal(19,2)) 'taxval','0.00' 'cess_non_advol_value','0.00' 'sum_camt','0.00' 'sum_samt','0.00' 'sum_iamt','0.00' 'sum_csamt','' 'description','0.00' 'cess_non_advol_value','O' 'suply_typ','' 'erp_ref_addr','' 'transaction_type',c.GSTRegnNo 'dispatch_from_gstn',cast(c.Location as varchar(100)) 'dispatch_from_trade_name',d.GSTRegnNo 'ship_to_gstn',cast(a.CardName as varchar(100)) 'ship_to_trade_name','0.00' 'other_value','0.00' 'sum_cess_non_advol_value',isnull(U_WayBillNo,'') 'U_WayBillNo',CANCELED,U_CStatus,U_URsnCode,Comments,a.CreateDate  from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
-                rs5.DoQuery(sql)
-                If rs5.RecordCount > 0 Then
+                rsInvoice.DoQuery(sql)
+                If rsInvoice.RecordCount > 0 Then
 
 
-                    authoStr = Update(rs.Fields.Item("LoginURL").Value, rs.Fields.Item("U_EWUName").Value, rs.Fields.Item("U_EWPWD").Value, rs.Fields.Item("U_EWAUName").Value, rs.Fields.Item("U_EWAUPWD").Value, rs.Fields.Item("U_EWUUrl").Value)
+                    authoStr = Update(rsSetup.Fields.Item("LoginURL").Value, rsSetup.Fields.Item("U_EWUName").Value, rsSetup.Fields.Item("U_EWPWD").Value, rsSetup.Fields.Item("U_EWAUName").Value, rsSetup.Fields.Item("U_EWAUPWD").Value, rsSetup.Fields.Item("U_EWUUrl").Value)
 
                     ' The status stored on the invoice has the "EwayBilU:" prefix removed. The
                     ' value returned to the caller still carries it.
-                    rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilU:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+                    rsWriteBack.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilU:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
 
                 End If
 
             End If
             ''clear object recordsets
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsSetup)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsWriteBack)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsInvoice)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsGstin)
 
             ' This is "" when no setup row or no invoice row is found. The caller then shows no
             ' status.
@@ -596,12 +596,12 @@ Public Class Cfrm_ARInv
 
         Catch ex As Exception
             RESULT = ex.Message.Trim
-            rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+            rsWriteBack.DoQuery("update OINV set U_CStatus='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsSetup)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsWriteBack)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsInvoice)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsGstin)
             UpdateEWaybillNo = RESULT
 
         End Try
@@ -613,57 +613,57 @@ Public Class Cfrm_ARInv
             Dim cardcode123 As String
             Dim authoStr As String = ""
 
-            rs = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs5 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs2 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs22 = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsSetup = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsInvoice = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsWriteBack = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsGstin = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim Sqlstring1 As String = ""
             Dim Sqlstring2 As String = ""
 
 
             Sqlstring1 = "select c.GSTRegnNo 'from_gstin' from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
-            rs22.DoQuery(Sqlstring1)
-            cardcode123 = rs22.Fields.Item(0).Value
+            rsGstin.DoQuery(Sqlstring1)
+            cardcode123 = rsGstin.Fields.Item(0).Value
 
             Sqlstring2 = "select  top 1  u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWCUrl from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
-            rs.DoQuery(Sqlstring2)
-            If rs.RecordCount > 0 Then
+            rsSetup.DoQuery(Sqlstring2)
+            If rsSetup.RecordCount > 0 Then
                 Dim sql As String
                 ' This query also requires a.CANCELED='Y'. A cancel request is therefore sent only
-                ' after the invoice itself is cancelled in the ERP; otherwise rs5 is empty,
+                ' after the invoice itself is cancelled in the ERP; otherwise rsInvoice is empty,
                 ' nothing is sent and the function returns "".
                 sql = "Select 1 'sub_suply_typ','INV' 'doc_typ',a.docnum  'doc_no',CONVERT(VARCHAR(10), a.Docdate, 105) 'doc_dt',c.GSTRegnNo 'from_gstin',cast(c.Location as varchar(100)) 'from_tdr_name',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr1',cast(ISNULL(cast(c.Street as varchar(100)),'')+' ,'+ISNULL(cast(c.Block as varchar(100)),'')+' ,'+ISNULL(cast(c.Building as varchar(250)),'') as varchar(120)) 'from_addr2',cast(c.Location as varchar(50)) 'from_place',isnull(c.ZipCode,'')  'from_pincode',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'from_state_code',(select GSTCode  from OCST where Code=c.State and GSTCode IS not NUll) 'bill_from_state_code',isnull(d.GSTRegnNo,'URP') 'to_gstin',cast(a.CardName as varchar(100)) 'to_tdr_name',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr1',cast(ISNULL(cast(d.Address as varchar(100)),'')+' ,'+ISNULL(cast(d.Address2 as varchar(100)),'')+' ,'+ISNULL(cast(d.Address3 as varchar(250)),'')+' ,'+ISNULL(cast(d.Street as varchar(250)),'')+' ,'+ISNULL(cast(d.Block as varchar(250)),'')+' ,'+ISNULL(cast(d.City as varchar(250)),'') as varchar(120)) 'to_addr2',cast((select Name  from OCST where Code=d.State and GSTCode IS not NUll) as varchar(50)) 'to_place',isnull(d.ZipCode,'') 'to_pincode',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'to_state_code',(select GSTCode  from OCST where Code=d.State and GSTCode IS not NUll) 'bill_to_state_code',a.DocTotal 'val','' 'trans_mode','' 'trans_dist',cast(a.U_TransporterName as varchar(100))    'trans_name',a.U_TransCode 'trans_id','' 'trans_doc_no','' 'trans_doc_dt',a.U_VehicleNo 'vehicle_no','' 'erp_ref_id','' 'item_no',cast(b.Dscription as varchar(100)) 'product_name',cast(b.Dscription as varchar(100)) 'desc',(select ChapterID  from OCHP where AbsEntry=(select ChapterID  from OITM where ItemCode=b.ItemCode)) 'hsn_sc',b.Quantity 'qty',(select SalUnitMsr from OITM where itemcode=b.Itemcode) 'uqc',case when b.taxcode='IGST0' then '0' when b.taxcode='SIGST12' then '12' when b.taxcode='SIGST18' then '18' when b.taxcode='SIGST-AP' then '28'  else '0' end  'irt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'crt',case when b.taxcode='GST0' then '0' when b.taxcode='ISDGST18' then '9' when b.taxcode='S_GST18' then '9' when b.taxcode='SGST18.2' then '9' when b.taxcode='SGST-AP' then '14' when b.taxcode='SGST-TN' then '14'  when b.taxcode='SGST-TS' then '14'   when b.taxcode='AGST28TS' then '14' else '0' end 'srt','0.00' 'csrt',cast(b.Vatsum as decimal(19,2)) 'taxval','0.00' 'cess_non_advol_value','0.00' 'sum_camt','0.00' 'sum_samt','0.00' 'sum_iamt','0.00' 'sum_csamt','' 'description','0.00' 'cess_non_advol_value','O' 'suply_typ','' 'erp_ref_addr','' 'transaction_type',c.GSTRegnNo 'dispatch_from_gstn',cast(c.Location as varchar(100)) 'dispatch_from_trade_name',d.GSTRegnNo 'ship_to_gstn',cast(a.CardName as varchar(100)) 'ship_to_trade_name','0.00' 'other_value','0.00' 'sum_cess_non_advol_value',isnull(U_WayBillNo,'') 'U_WayBillNo',CANCELED,U_CStatus,U_URsnCode,Comments,a.CreateDate,a.U_RsnCode  from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address      where a.doctotal>=50000 and a.CANCELED='Y' and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
-                rs5.DoQuery(sql)
-                If rs5.RecordCount > 0 Then
+                rsInvoice.DoQuery(sql)
+                If rsInvoice.RecordCount > 0 Then
 
 
-                    authoStr = Cancel(rs.Fields.Item("LoginURL").Value, rs.Fields.Item("U_EWUName").Value, rs.Fields.Item("U_EWPWD").Value, rs.Fields.Item("U_EWAUName").Value, rs.Fields.Item("U_EWAUPWD").Value, rs.Fields.Item("U_EWCUrl").Value)
+                    authoStr = Cancel(rsSetup.Fields.Item("LoginURL").Value, rsSetup.Fields.Item("U_EWUName").Value, rsSetup.Fields.Item("U_EWPWD").Value, rsSetup.Fields.Item("U_EWAUName").Value, rsSetup.Fields.Item("U_EWAUPWD").Value, rsSetup.Fields.Item("U_EWCUrl").Value)
 
                     ' The cancel reply is stored in the same U_CStatus field as update replies,
                     ' with its own prefix stripped.
-                    rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilC:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+                    rsWriteBack.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilC:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
 
                 End If
 
             End If
             ''clear object recordsets
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsSetup)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsWriteBack)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsInvoice)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsGstin)
 
             CancelEWaybillNo = authoStr
 
 
         Catch ex As Exception
             RESULT = ex.Message.Trim
-            rs2.DoQuery("update OINV set U_CStatus='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+            rsWriteBack.DoQuery("update OINV set U_CStatus='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs22)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsSetup)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsWriteBack)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsInvoice)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsGstin)
 
             CancelEWaybillNo = RESULT
 
@@ -673,62 +673,62 @@ Public Class Cfrm_ARInv
 
     Private Function GeneratePayload() As String
         Dim FinalResult As String = ""
-        ' Each rs5 row is one invoice line. The header fields are taken from rs and from the first
-        ' row only. Every row becomes one item, and the closing brackets are written after the
-        ' last row. With no rows the result is "". The loop moves rs5 to its end, so any later
-        ' read of rs5 fields needs a new query.
-        For i = 0 To rs5.RecordCount - 1
+        ' Each rsInvoice row is one invoice line. The header fields are taken from rsSetup and from
+        ' the first row only. Every row becomes one item, and the closing brackets are written after
+        ' the last row. With no rows the result is "". The loop moves rsInvoice to its end, so any
+        ' later read of rsInvoice fields needs a new query.
+        For i = 0 To rsInvoice.RecordCount - 1
 
             If (i = 0) Then
 
                 FinalResult = FinalResult & ("{") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""doc_cat"": """ + rs.Fields.Item("doc_cat").Value.ToString + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""bp_id"": """ + rs.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""batch_id"": """ + rs.Fields.Item("batch_id").Value.ToString + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""doc_source"": """ + rs.Fields.Item("doc_source").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_cat"": """ + rsSetup.Fields.Item("doc_cat").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""bp_id"": """ + rsSetup.Fields.Item("bp_id").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""batch_id"": """ + rsSetup.Fields.Item("batch_id").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_source"": """ + rsSetup.Fields.Item("doc_source").Value.ToString + """,") & System.Environment.NewLine
                 ' dl_key_act is written without quotes, so the setup value must already be a valid
                 ' JSON literal such as a number or true/false.
-                FinalResult = FinalResult & ("""dl_key_act"": " + rs.Fields.Item("dl_key_act").Value.ToString + ",") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""gstin"": """ + rs.Fields.Item("gstin").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""dl_key_act"": " + rsSetup.Fields.Item("dl_key_act").Value.ToString + ",") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""gstin"": """ + rsSetup.Fields.Item("gstin").Value.ToString + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""ewbs"": [") & System.Environment.NewLine
                 FinalResult = FinalResult & ("{") & System.Environment.NewLine
-                ' sub_suply_typ is always sent as "1". The column of that name in rs5 is not read
-                ' here.
+                ' sub_suply_typ is always sent as "1". The column of that name in rsInvoice is not
+                ' read here.
                 FinalResult = FinalResult & ("""sub_suply_typ"": ""1"",") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""doc_typ"": """ + rs5.Fields.Item("doc_typ").Value.ToString + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""doc_no"": """ + rs5.Fields.Item("doc_no").Value.ToString + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""doc_dt"": """ + rs5.Fields.Item("doc_dt").Value.ToString + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""from_gstin"": """ + rs5.Fields.Item("from_gstin").Value.ToString + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""from_tdr_name"": """ + rs5.Fields.Item("from_tdr_name").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_typ"": """ + rsInvoice.Fields.Item("doc_typ").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_no"": """ + rsInvoice.Fields.Item("doc_no").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""doc_dt"": """ + rsInvoice.Fields.Item("doc_dt").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_gstin"": """ + rsInvoice.Fields.Item("from_gstin").Value.ToString + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_tdr_name"": """ + rsInvoice.Fields.Item("from_tdr_name").Value.ToString + """,") & System.Environment.NewLine
                 ' Commas are replaced by spaces. In the customer's name and address, backslashes and
                 ' quotes are escaped too; other characters in ERP data go into the JSON unchanged.
-                FinalResult = FinalResult & ("""from_addr1"": """ + rs5.Fields.Item("from_addr1").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""from_addr2"": """ + rs5.Fields.Item("from_addr2").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""from_place"": """ + rs5.Fields.Item("from_place").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""from_pincode"": """ + rs5.Fields.Item("from_pincode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""from_state_code"": """ + rs5.Fields.Item("from_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""bill_from_state_code"": """ + rs5.Fields.Item("bill_from_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_addr1"": """ + rsInvoice.Fields.Item("from_addr1").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_addr2"": """ + rsInvoice.Fields.Item("from_addr2").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_place"": """ + rsInvoice.Fields.Item("from_place").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_pincode"": """ + rsInvoice.Fields.Item("from_pincode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""from_state_code"": """ + rsInvoice.Fields.Item("from_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""bill_from_state_code"": """ + rsInvoice.Fields.Item("bill_from_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
 
-                FinalResult = FinalResult & ("""to_gstin"": """ + rs5.Fields.Item("to_gstin").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_tdr_name"": """ + rs5.Fields.Item("to_tdr_name").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_addr1"": """ + rs5.Fields.Item("to_addr1").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_addr2"": """ + rs5.Fields.Item("to_addr2").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_place"": """ + rs5.Fields.Item("to_place").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_pincode"": """ + rs5.Fields.Item("to_pincode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""to_state_code"": """ + rs5.Fields.Item("to_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""bill_to_state_code"": """ + rs5.Fields.Item("bill_to_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_gstin"": """ + rsInvoice.Fields.Item("to_gstin").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_tdr_name"": """ + rsInvoice.Fields.Item("to_tdr_name").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_addr1"": """ + rsInvoice.Fields.Item("to_addr1").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_addr2"": """ + rsInvoice.Fields.Item("to_addr2").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_place"": """ + rsInvoice.Fields.Item("to_place").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_pincode"": """ + rsInvoice.Fields.Item("to_pincode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""to_state_code"": """ + rsInvoice.Fields.Item("to_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""bill_to_state_code"": """ + rsInvoice.Fields.Item("bill_to_state_code").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
 
                 ' val is sent as a quoted string holding DocTotal's text as the recordset formats
                 ' it.
-                FinalResult = FinalResult & ("""val"": """ + rs5.Fields.Item("val").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""trans_mode"": """ + rs5.Fields.Item("trans_mode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""trans_dist"": """ + rs5.Fields.Item("trans_dist").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""trans_name"": """ + rs5.Fields.Item("trans_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""trans_id"": """ + rs5.Fields.Item("trans_id").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""trans_doc_no"": """ + rs5.Fields.Item("trans_doc_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""trans_doc_dt"": """ + rs5.Fields.Item("trans_doc_dt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""vehicle_no"": """ + rs5.Fields.Item("vehicle_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""erp_ref_id"": """ + rs5.Fields.Item("erp_ref_id").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""val"": """ + rsInvoice.Fields.Item("val").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_mode"": """ + rsInvoice.Fields.Item("trans_mode").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_dist"": """ + rsInvoice.Fields.Item("trans_dist").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_name"": """ + rsInvoice.Fields.Item("trans_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_id"": """ + rsInvoice.Fields.Item("trans_id").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_doc_no"": """ + rsInvoice.Fields.Item("trans_doc_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""trans_doc_dt"": """ + rsInvoice.Fields.Item("trans_doc_dt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""vehicle_no"": """ + rsInvoice.Fields.Item("vehicle_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""erp_ref_id"": """ + rsInvoice.Fields.Item("erp_ref_id").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""sum_camt"":0,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""sum_samt"":0,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""sum_iamt"":0,") & System.Environment.NewLine
@@ -737,31 +737,31 @@ Public Class Cfrm_ARInv
                 FinalResult = FinalResult & ("""suply_typ"":""O"",") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""erp_ref_addr"":""IN76"",") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""transaction_type"":1,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""dispatch_from_gstn"": """ + rs5.Fields.Item("dispatch_from_gstn").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""ship_to_gstn"": """ + rs5.Fields.Item("ship_to_gstn").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""ship_to_trade_name"": """ + rs5.Fields.Item("ship_to_trade_name").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
-                FinalResult = FinalResult & ("""other_value"": """ + rs5.Fields.Item("other_value").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""dispatch_from_gstn"": """ + rsInvoice.Fields.Item("dispatch_from_gstn").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""ship_to_gstn"": """ + rsInvoice.Fields.Item("ship_to_gstn").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""ship_to_trade_name"": """ + rsInvoice.Fields.Item("ship_to_trade_name").Value.ToString.Replace(",", " ").Replace("\", "\\").Replace("""", "\""") + """,") & System.Environment.NewLine
+                FinalResult = FinalResult & ("""other_value"": """ + rsInvoice.Fields.Item("other_value").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
                 FinalResult = FinalResult & ("""sum_cess_non_advol_value"": 0,") & System.Environment.NewLine
 
                 FinalResult = FinalResult & ("""items"": [") & System.Environment.NewLine
 
             End If
             FinalResult = FinalResult & ("{") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""item_no"": """ + rs5.Fields.Item("item_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""product_name"": """ + rs5.Fields.Item("product_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""desc"": """ + rs5.Fields.Item("desc").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""item_no"": """ + rsInvoice.Fields.Item("item_no").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""product_name"": """ + rsInvoice.Fields.Item("product_name").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""desc"": """ + rsInvoice.Fields.Item("desc").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
             ' Dots are removed from the HSN code, so a chapter ID like 8471.30 is sent as 847130.
-            FinalResult = FinalResult & ("""hsn_sc"": """ + rs5.Fields.Item("hsn_sc").Value.ToString.Replace(".", "") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""qty"": """ + rs5.Fields.Item("qty").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""uqc"": """ + rs5.Fields.Item("uqc").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""irt"": """ + rs5.Fields.Item("irt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""crt"": """ + rs5.Fields.Item("crt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""srt"": """ + rs5.Fields.Item("srt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""csrt"": """ + rs5.Fields.Item("csrt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""txval"": """ + rs5.Fields.Item("taxval").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
-            FinalResult = FinalResult & ("""cess_non_advol_value"": """ + rs5.Fields.Item("cess_non_advol_value").Value.ToString.Replace(",", " ") + """") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""hsn_sc"": """ + rsInvoice.Fields.Item("hsn_sc").Value.ToString.Replace(".", "") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""qty"": """ + rsInvoice.Fields.Item("qty").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""uqc"": """ + rsInvoice.Fields.Item("uqc").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""irt"": """ + rsInvoice.Fields.Item("irt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""crt"": """ + rsInvoice.Fields.Item("crt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""srt"": """ + rsInvoice.Fields.Item("srt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""csrt"": """ + rsInvoice.Fields.Item("csrt").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""txval"": """ + rsInvoice.Fields.Item("taxval").Value.ToString.Replace(",", " ") + """,") & System.Environment.NewLine
+            FinalResult = FinalResult & ("""cess_non_advol_value"": """ + rsInvoice.Fields.Item("cess_non_advol_value").Value.ToString.Replace(",", " ") + """") & System.Environment.NewLine
 
-            If i = (rs5.RecordCount - 1) Then
+            If i = (rsInvoice.RecordCount - 1) Then
                 FinalResult = FinalResult & ("}") & System.Environment.NewLine
                 FinalResult = FinalResult & ("]") & System.Environment.NewLine
                 FinalResult = FinalResult & ("}") & System.Environment.NewLine
@@ -774,7 +774,7 @@ Public Class Cfrm_ARInv
                 FinalResult = FinalResult & ("},") & System.Environment.NewLine
 
             End If
-            rs5.MoveNext()
+            rsInvoice.MoveNext()
         Next
         Return FinalResult
     End Function
