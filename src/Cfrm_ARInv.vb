@@ -382,20 +382,20 @@ Public Class Cfrm_ARInv
         Dim authoUrl As String
         Dim datavalue As String
         Dim authourl1 As String
-        Dim cookievalue2 As String = ""
+        Dim accessToken As String = ""
 
         ' The login URL is extended with "&username=...", so the configured URL must already
         ' contain a query string.
         authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
 
-        Dim authoStröinv As String = ewayauthousername & ":" & ewayauthopassword
+        Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
         ' The API user and password are joined as "user:password", UTF-8 encoded and Base64
         ' encoded, then passed to the login call.
-        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
+        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoCredentials))
 
-        cookievalue2 = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
         ' Whatever the login call returns is appended unchanged to the action URL.
-        authoUrl = generateurl & cookievalue2
+        authoUrl = generateurl & accessToken
 
         datavalue = jsonresult("A")
         Result = ewbClient.generateEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
@@ -414,15 +414,15 @@ Public Class Cfrm_ARInv
         Dim authoUrl As String
         Dim datavalue As String
         Dim authourl1 As String
-        Dim cookievalue2 As String = ""
+        Dim accessToken As String = ""
 
         authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
 
-        Dim authoStröinv As String = ewayauthousername & ":" & ewayauthopassword
-        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
+        Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
+        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoCredentials))
 
-        cookievalue2 = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
-        authoUrl = Updateurl & cookievalue2
+        accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        authoUrl = Updateurl & accessToken
 
         datavalue = jsonresult("U")
         Result = ewbClient.UpdateEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
@@ -440,14 +440,14 @@ Public Class Cfrm_ARInv
         Dim authoStr As String
         Dim authoUrl As String
         Dim datavalue As String
-        Dim cookievalue2 As String = ""
+        Dim accessToken As String = ""
 
         authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
 
-        Dim authoStröinv As String = ewayauthousername & ":" & ewayauthopassword
-        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoStröinv))
-        cookievalue2 = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
-        authoUrl = Cancelurl & cookievalue2
+        Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
+        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoCredentials))
+        accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        authoUrl = Cancelurl & accessToken
 
         datavalue = jsonresult("C")
         Result = ewbClient.CancelEwaybill(authoUrl, datavalue, ewayusername, ewaypassword)
@@ -466,7 +466,7 @@ Public Class Cfrm_ARInv
 
             Dim StrFinalResult As String = ""
             Dim ServiceResult As String
-            Dim cardcode123 As String
+            Dim fromGstin As String
 
             Dim Sqlstring As String
 
@@ -477,11 +477,11 @@ Public Class Cfrm_ARInv
             rsGstin.DoQuery(Sqlstring)
             ' Only column 0 of the first row is read. The inner joins drop lines without a
             ' location or without a ship-to ('S') address matching ShipToCode.
-            cardcode123 = rsGstin.Fields.Item(0).Value
+            fromGstin = rsGstin.Fields.Item(0).Value
 
             ' TOP 1 without ORDER BY returns an arbitrary row if several setup rows share the same
             ' GSTIN.
-            Sqlstring = "select  top 1 U_doc_cat as doc_cat, u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWGURL from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
+            Sqlstring = "select  top 1 U_doc_cat as doc_cat, u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWGURL from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(fromGstin) & "'"
             rsSetup.DoQuery(Sqlstring)
             If rsSetup.RecordCount > 0 Then
                 Dim sql As String
@@ -549,8 +549,8 @@ Public Class Cfrm_ARInv
 
     Private Function UpdateEWaybillNo() As String
         Try
-            Dim cardcode123 As String
-            Dim authoStr As String = ""
+            Dim fromGstin As String
+            Dim ServiceResult As String = ""
 
             rsSetup = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rsInvoice = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -562,9 +562,9 @@ Public Class Cfrm_ARInv
 
             Sqlstring1 = "select c.GSTRegnNo 'from_gstin' from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
             rsGstin.DoQuery(Sqlstring1)
-            cardcode123 = rsGstin.Fields.Item(0).Value
+            fromGstin = rsGstin.Fields.Item(0).Value
 
-            Sqlstring2 = "select  top 1  u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWUUrl from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
+            Sqlstring2 = "select  top 1  u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWUUrl from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(fromGstin) & "'"
             rsSetup.DoQuery(Sqlstring2)
             If rsSetup.RecordCount > 0 Then
                 Dim sql As String
@@ -573,11 +573,11 @@ Public Class Cfrm_ARInv
                 If rsInvoice.RecordCount > 0 Then
 
 
-                    authoStr = Update(rsSetup.Fields.Item("LoginURL").Value, rsSetup.Fields.Item("U_EWUName").Value, rsSetup.Fields.Item("U_EWPWD").Value, rsSetup.Fields.Item("U_EWAUName").Value, rsSetup.Fields.Item("U_EWAUPWD").Value, rsSetup.Fields.Item("U_EWUUrl").Value)
+                    ServiceResult = Update(rsSetup.Fields.Item("LoginURL").Value, rsSetup.Fields.Item("U_EWUName").Value, rsSetup.Fields.Item("U_EWPWD").Value, rsSetup.Fields.Item("U_EWAUName").Value, rsSetup.Fields.Item("U_EWAUPWD").Value, rsSetup.Fields.Item("U_EWUUrl").Value)
 
                     ' The status stored on the invoice has the "EwayBilU:" prefix removed. The
                     ' value returned to the caller still carries it.
-                    rsWriteBack.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilU:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+                    rsWriteBack.DoQuery("update OINV set U_CStatus='" & SqlEscape(ServiceResult.Replace("EwayBilU:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
 
                 End If
@@ -591,7 +591,7 @@ Public Class Cfrm_ARInv
 
             ' This is "" when no setup row or no invoice row is found. The caller then shows no
             ' status.
-            UpdateEWaybillNo = authoStr
+            UpdateEWaybillNo = ServiceResult
 
 
         Catch ex As Exception
@@ -610,8 +610,8 @@ Public Class Cfrm_ARInv
 
     Private Function CancelEWaybillNo() As String
         Try
-            Dim cardcode123 As String
-            Dim authoStr As String = ""
+            Dim fromGstin As String
+            Dim ServiceResult As String = ""
 
             rsSetup = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rsInvoice = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -623,9 +623,9 @@ Public Class Cfrm_ARInv
 
             Sqlstring1 = "select c.GSTRegnNo 'from_gstin' from OINV a inner join INV1 b on a.docentry=b.docentry inner join OLCT c on c.Code=b.LocCode inner join Crd1 d on d.CardCode=a.CardCode and a.ShipToCode=d.Address     where a.doctotal>=50000  and a.docentry in (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc) and d.AdresType ='S'"
             rsGstin.DoQuery(Sqlstring1)
-            cardcode123 = rsGstin.Fields.Item(0).Value
+            fromGstin = rsGstin.Fields.Item(0).Value
 
-            Sqlstring2 = "select  top 1  u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWCUrl from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(cardcode123) & "'"
+            Sqlstring2 = "select  top 1  u_bp_id  as bp_id, U_batch_id  as batch_id, U_doc_source  as doc_source, U_dl_key_act as dl_key_act, u_gstin as gstin,U_EWLUrl as 'LoginURL',U_EWUName,U_EWPWD,U_EWAUName,U_EWAUPWD,U_EWCUrl from [dbo].[@jalbenex_webserSetup] where u_gstin='" & SqlEscape(fromGstin) & "'"
             rsSetup.DoQuery(Sqlstring2)
             If rsSetup.RecordCount > 0 Then
                 Dim sql As String
@@ -637,11 +637,11 @@ Public Class Cfrm_ARInv
                 If rsInvoice.RecordCount > 0 Then
 
 
-                    authoStr = Cancel(rsSetup.Fields.Item("LoginURL").Value, rsSetup.Fields.Item("U_EWUName").Value, rsSetup.Fields.Item("U_EWPWD").Value, rsSetup.Fields.Item("U_EWAUName").Value, rsSetup.Fields.Item("U_EWAUPWD").Value, rsSetup.Fields.Item("U_EWCUrl").Value)
+                    ServiceResult = Cancel(rsSetup.Fields.Item("LoginURL").Value, rsSetup.Fields.Item("U_EWUName").Value, rsSetup.Fields.Item("U_EWPWD").Value, rsSetup.Fields.Item("U_EWAUName").Value, rsSetup.Fields.Item("U_EWAUPWD").Value, rsSetup.Fields.Item("U_EWCUrl").Value)
 
                     ' The cancel reply is stored in the same U_CStatus field as update replies,
                     ' with its own prefix stripped.
-                    rsWriteBack.DoQuery("update OINV set U_CStatus='" & SqlEscape(authoStr.Replace("EwayBilC:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
+                    rsWriteBack.DoQuery("update OINV set U_CStatus='" & SqlEscape(ServiceResult.Replace("EwayBilC:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
 
                 End If
@@ -653,7 +653,7 @@ Public Class Cfrm_ARInv
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rsInvoice)
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rsGstin)
 
-            CancelEWaybillNo = authoStr
+            CancelEWaybillNo = ServiceResult
 
 
         Catch ex As Exception
