@@ -391,7 +391,7 @@ Public Class Cfrm_ARInv
         Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
         ' The API user and password are joined as "user:password", UTF-8 encoded and Base64
         ' encoded, then passed to the login call.
-        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoCredentials))
+        authoStr = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(authoCredentials))
 
         accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
         ' Whatever the login call returns is appended unchanged to the action URL.
@@ -419,7 +419,7 @@ Public Class Cfrm_ARInv
         authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
 
         Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
-        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoCredentials))
+        authoStr = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(authoCredentials))
 
         accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
         authoUrl = Updateurl & accessToken
@@ -445,7 +445,7 @@ Public Class Cfrm_ARInv
         authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
 
         Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
-        authoStr = Convert.ToBase64String(System.Text.ASCIIEncoding.UTF8.GetBytes(authoCredentials))
+        authoStr = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(authoCredentials))
         accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
         authoUrl = Cancelurl & accessToken
 
