@@ -14,10 +14,10 @@ Public Class Cfrm_ARInv
     Private oItemRef3, newbuttonitem, newbuttonitem1 As SAPbouiCOM.Item
     Private newobutton, newobutton1 As SAPbouiCOM.Button
 
-    Public Sub New(ByRef ParentAddon As SBO_AddOn, Optional ByVal PoNums As String = "", Optional ByVal Docnm As String = "", Optional ByVal AppName As String = "")
-        MyBase.New(ParentAddon, enSBO_LoadFormTypes.sBO_FromXml, Docnm, "", PoNums, "")
+    Public Sub New(ByRef ParentAddon As SBO_AddOn, Optional ByVal pst_FormUID As String = "", Optional ByVal pst_FormType As String = "", Optional ByVal pst_DocType As String = "")
+        MyBase.New(ParentAddon, enSBO_LoadFormTypes.sBO_FromXml, pst_FormType, "", pst_FormUID, "")
         Try
-            DocTypes = AppName
+            DocTypes = pst_DocType
             If m_SBO_Form Is Nothing Then Exit Sub
             oDBDataSource = m_SBO_Form.DataSources.DBDataSources.Add("OINV")
             oDBDataSource1 = m_SBO_Form.DataSources.DBDataSources.Add("INV1")
