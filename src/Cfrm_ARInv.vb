@@ -11,8 +11,8 @@ Public Class Cfrm_ARInv
     Private rsSetup, rsWriteBack, rsInvoice, rsGstin, rsdatediff As SAPbobsCOM.Recordset
     Private DocTypes As String
     Private oDBDataSource, oDBDataSource1 As SAPbouiCOM.DBDataSource
-    Private oItemRef3, newbuttonitem, newbuttonitem1 As SAPbouiCOM.Item
-    Private newobutton, newobutton1 As SAPbouiCOM.Button
+    Private oItemRef, oUpdateItem, oCancelItem As SAPbouiCOM.Item
+    Private oUpdateButton, oCancelButton As SAPbouiCOM.Button
 
     Public Sub New(ByRef ParentAddon As SBO_AddOn, Optional ByVal pst_FormUID As String = "", Optional ByVal pst_FormType As String = "", Optional ByVal pst_DocType As String = "")
         MyBase.New(ParentAddon, enSBO_LoadFormTypes.sBO_FromXml, pst_FormType, "", pst_FormUID, "")
@@ -23,36 +23,36 @@ Public Class Cfrm_ARInv
             oDBDataSource1 = m_SBO_Form.DataSources.DBDataSources.Add("INV1")
             m_SBO_Form.Freeze(False)
 
-            oItemRef3 = m_SBO_Form.Items.Item("1")
+            oItemRef = m_SBO_Form.Items.Item("1")
             ' Add a new button to the right of item 1, with the same size.
 
-            newbuttonitem = m_SBO_Form.Items.Add("EWAYU", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+            oUpdateItem = m_SBO_Form.Items.Add("EWAYU", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
 
-            newbuttonitem.Top = oItemRef3.Top
+            oUpdateItem.Top = oItemRef.Top
             ' For example, if item 1 is at Left 6 and Width 65, "Update EWB" is placed at 171.
-            newbuttonitem.Left = oItemRef3.Left + m_SBO_Form.Items.Item("1").Width + 100
-            newbuttonitem.Width = m_SBO_Form.Items.Item("1").Width
-            newbuttonitem.Height = m_SBO_Form.Items.Item("1").Height
+            oUpdateItem.Left = oItemRef.Left + m_SBO_Form.Items.Item("1").Width + 100
+            oUpdateItem.Width = m_SBO_Form.Items.Item("1").Width
+            oUpdateItem.Height = m_SBO_Form.Items.Item("1").Height
 
             ' Cast the new button item as a button, so that we can set the button's caption.
-            newobutton = newbuttonitem.Specific
-            newobutton.Caption = "Update EWB"
+            oUpdateButton = oUpdateItem.Specific
+            oUpdateButton.Caption = "Update EWB"
 
-            oItemRef3 = m_SBO_Form.Items.Item("1")
+            oItemRef = m_SBO_Form.Items.Item("1")
             ' Add a second button further to the right of item 1, with the same size.
 
-            newbuttonitem1 = m_SBO_Form.Items.Add("EWAYC", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+            oCancelItem = m_SBO_Form.Items.Add("EWAYC", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
 
-            newbuttonitem1.Top = oItemRef3.Top
+            oCancelItem.Top = oItemRef.Top
             ' With the same sizes, "Cancel EWB" is placed at 256, which leaves a 20-unit gap after
             ' "Update EWB" (171 + 65 = 236).
-            newbuttonitem1.Left = oItemRef3.Left + m_SBO_Form.Items.Item("1").Width + m_SBO_Form.Items.Item("1").Width + 120
-            newbuttonitem1.Width = m_SBO_Form.Items.Item("1").Width
-            newbuttonitem1.Height = m_SBO_Form.Items.Item("1").Height
+            oCancelItem.Left = oItemRef.Left + m_SBO_Form.Items.Item("1").Width + m_SBO_Form.Items.Item("1").Width + 120
+            oCancelItem.Width = m_SBO_Form.Items.Item("1").Width
+            oCancelItem.Height = m_SBO_Form.Items.Item("1").Height
 
             ' Cast the new button item as a button, so that we can set the button's caption.
-            newobutton1 = newbuttonitem1.Specific
-            newobutton1.Caption = "Cancel EWB"
+            oCancelButton = oCancelItem.Specific
+            oCancelButton.Caption = "Cancel EWB"
             ' Both buttons start hidden. The activate and data-load handlers show one of them
             ' later, depending on the total and the series.
             If FormItem("EWAYU").Visible = True Then
