@@ -237,7 +237,6 @@ Public Class Cfrm_ARInv
                                 ' a number at run time. Text that will not convert raises an
                                 ' exception.
                                 If FormText("29").Value.Replace("INR", "").Trim >= 50000 Then
-                                    Dim strDocSeries As String = FormCombo("81").Value.Trim
                                     ' Series "4" shows only Cancel, other series show only Update,
                                     ' and totals below 50000 hide both. An empty total leaves both
                                     ' as they were. The same rules are repeated on data load and
@@ -456,7 +455,6 @@ Public Class Cfrm_ARInv
     End Function
 
     Private Function GenerateEWaybillNo() As Boolean
-        Dim stResult As String
         Try
             rsSetup = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rsInvoice = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -504,13 +502,10 @@ Public Class Cfrm_ARInv
                     If ServiceResult.Contains("EwayBil:") Then
                         ' The sub-select picks the highest DocEntry with this DocNum. When several
                         ' invoices share a number, the newest one is the one read and written.
-                        stResult = "update OINV set U_WayBillNo=" & ServiceResult.Replace("EwayBil:", "") & " where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"""
-
                         rsWriteBack.DoQuery("update OINV set U_WayBillNo='" & SqlEscape(ServiceResult.Replace("EwayBil:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
                         StrFinalResult = "success"
                     Else
-                        stResult = "update OINV set U_WBEMsg='" & ServiceResult.Replace("Error Message:", "") & "' where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"
                         rsWriteBack.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(ServiceResult.Replace("Error Message:", "")) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
                     End If
@@ -525,7 +520,6 @@ Public Class Cfrm_ARInv
                 GenerateEWaybillNo = True
 
             Else
-                stResult = ""
 
                 GenerateEWaybillNo = False
             End If
@@ -535,7 +529,6 @@ Public Class Cfrm_ARInv
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rsGstin)
         Catch ex As Exception
             RESULT = ex.Message.Trim
-            stResult = "update OINV set U_WBEMsg='" & RESULT & "' where  DocEntry in  (select top 1 docentry from oinv where docnum=" & DocNumber & " order by docentry desc)"
             rsWriteBack.DoQuery("update OINV set U_WBEMsg='" & SqlEscape(RESULT) & "' where  DocEntry in  (select top 1 docentry from oinv where docnum='" & SqlEscape(DocNumber) & "' order by docentry desc)")
 
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rsSetup)

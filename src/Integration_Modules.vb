@@ -87,7 +87,7 @@ Public Class Integration_Modules
                     ' The version text is cast to 40 characters and read from position 28 to the
                     ' end, so at most 13 characters are stored.
                     oRecordSet.DoQuery("select substring(cast(@@version as varchar(40)),28,LEN(cast(@@version as varchar(40))))")
-                    Dim ver As String = CType(oRecordSet.Fields.Item(0).Value, String)
+                    Dim ver As String = oRecordSet.Fields.Item(0).Value
                     Dim Appcode As String = "ROLIntegration"
                     ' Records the app code, the server version text, today's date as yyyyMMdd, and
                     ' two zeros. A row here is what later starts skip setup on.
@@ -129,7 +129,7 @@ Public Class Integration_Modules
                         'Version
                         oRecordSet = SBO_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                         oRecordSet.DoQuery("select substring(cast(@@version as varchar(40)),28,LEN(cast(@@version as varchar(40))))")
-                        Dim ver As String = CType(oRecordSet.Fields.Item(0).Value, String)
+                        Dim ver As String = oRecordSet.Fields.Item(0).Value
                         Dim Appcode As String = "Integration"
                         oRecordSet.DoQuery("insert into [dbo].[@JALBENEX_INTCONFIG] values(1,1, '" & Appcode & "','" & ver & "', '" & convertBoneDateFormat11(Now.Date) & "'," & 0 & " ," & 0 & " ) ")
                     End If
@@ -187,7 +187,6 @@ Public Class Integration_Modules
 
             End Try
 
-            Dim startupPath As String = System.Windows.Forms.Application.StartupPath
 
             oCreationPackage = SBO_Application.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_MenuCreationParams)
 
@@ -350,7 +349,6 @@ Public Class Integration_Modules
 
                                 End If
                             Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
-                                Dim fuid As String = FormUID
                                 Dim fid As String = "133"
                                 DocType = "ARInvoice"
                                 ' Wraps the loaded form as an AR invoice form. The local reference
@@ -423,7 +421,6 @@ Public Class Integration_Modules
                     Next
                 End If
             Else
-                Dim sMenuUID As String = pVal.MenuUID
 
                 If col_SBOFormsOpened.Count <> 0 Then
                     For Each sboForm As SBO_Form In col_SBOFormsOpened
