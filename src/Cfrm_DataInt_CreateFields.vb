@@ -7,8 +7,8 @@ Imports Integration_AddonBase
 Public Class Cfrm_DataInt_CreateFields
 
     Private muc_ParentAddon As SBO_AddOn
-    Private mst_ErrNumber As Integer
-    Private min_ErrMsg As String
+    Private min_ErrNumber As Integer
+    Private mst_ErrMsg As String
     Public i As Integer
     Public flage As Integer
     Private rstb As SAPbobsCOM.Recordset
@@ -73,8 +73,8 @@ Public Class Cfrm_DataInt_CreateFields
 
                     ' Only the code is put into the status text. The message text fetched
                     ' alongside it is not shown.
-                    muc_ParentAddon.SBO_Company.GetLastError(mst_ErrNumber, min_ErrMsg)
-                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field Project in Master Data " & mst_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                    muc_ParentAddon.SBO_Company.GetLastError(min_ErrNumber, mst_ErrMsg)
+                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field Project in Master Data " & min_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                     AddFields = False
                     Exit Function
                 End If
@@ -95,8 +95,8 @@ Public Class Cfrm_DataInt_CreateFields
                 objUserFieldsMD.Size = 50
                 If objUserFieldsMD.Add <> 0 Then
 
-                    muc_ParentAddon.SBO_Company.GetLastError(mst_ErrNumber, min_ErrMsg)
-                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field Version in Master Data  " & mst_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                    muc_ParentAddon.SBO_Company.GetLastError(min_ErrNumber, mst_ErrMsg)
+                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field Version in Master Data  " & min_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                     AddFields = False
                     Exit Function
                 End If
@@ -117,8 +117,8 @@ Public Class Cfrm_DataInt_CreateFields
                 objUserFieldsMD.TableName = "JALBENEX_INTCONFIG"
                 If objUserFieldsMD.Add <> 0 Then
 
-                    muc_ParentAddon.SBO_Company.GetLastError(mst_ErrNumber, min_ErrMsg)
-                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field InstallationDate in Master Data  " & mst_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                    muc_ParentAddon.SBO_Company.GetLastError(min_ErrNumber, mst_ErrMsg)
+                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field InstallationDate in Master Data  " & min_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                     AddFields = False
                     Exit Function
                 End If
@@ -136,8 +136,8 @@ Public Class Cfrm_DataInt_CreateFields
                 objUserFieldsMD.Size = 100
                 If objUserFieldsMD.Add <> 0 Then
 
-                    muc_ParentAddon.SBO_Company.GetLastError(mst_ErrNumber, min_ErrMsg)
-                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field Location in Master Data  " & mst_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                    muc_ParentAddon.SBO_Company.GetLastError(min_ErrNumber, mst_ErrMsg)
+                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field Location in Master Data  " & min_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                     AddFields = False
                     Exit Function
                 End If
@@ -155,8 +155,8 @@ Public Class Cfrm_DataInt_CreateFields
                 objUserFieldsMD.Size = 100
                 If objUserFieldsMD.Add <> 0 Then
 
-                    muc_ParentAddon.SBO_Company.GetLastError(mst_ErrNumber, min_ErrMsg)
-                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field ProjectVersion in Master Data  " & mst_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                    muc_ParentAddon.SBO_Company.GetLastError(min_ErrNumber, mst_ErrMsg)
+                    muc_ParentAddon.SBO_Application.StatusBar.SetText("Error Adding Field ProjectVersion in Master Data  " & min_ErrNumber, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                     AddFields = False
                     Exit Function
                 End If

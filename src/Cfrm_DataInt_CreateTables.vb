@@ -5,8 +5,8 @@ Imports Integration_AddonBase
 ''' </summary>
 Public Class Cfrm_DataInt_CreateTables
     Private muc_ParentAddon As SBO_AddOn
-    Private mst_ErrNumber As String
-    Private min_ErrMsg As Integer
+    Private mst_ErrMsg As String
+    Private min_ErrNumber As Integer
     Private iRetCode As Integer
     Private lErrCode As Integer
     Private sErrMsg As String
@@ -57,10 +57,9 @@ Public Class Cfrm_DataInt_CreateTables
                 If objUserTable.Add <> 0 Then
 
 
-                    ' The first argument receives the error code and the second the message. The
-                    ' names of the two variables do not follow this order.
-                    muc_ParentAddon.SBO_Company.GetLastError(min_ErrMsg, mst_ErrNumber)
-                    muc_ParentAddon.SBO_Application.MessageBox("Error Adding  IntConfigMasterTable " & mst_ErrNumber & min_ErrMsg, 1, "Ok", "", "")
+                    ' The first argument receives the error code and the second the message.
+                    muc_ParentAddon.SBO_Company.GetLastError(min_ErrNumber, mst_ErrMsg)
+                    muc_ParentAddon.SBO_Application.MessageBox("Error Adding  IntConfigMasterTable " & mst_ErrMsg & min_ErrNumber, 1, "Ok", "", "")
                     AddTables = False
                     Exit Function
                 End If

@@ -6,8 +6,8 @@ Imports Integration_AddonBase
 Public Class Cfrm_DataInt_CreateUDOS
 
     Private muc_ParentAddon As SBO_AddOn
-    Private mst_ErrNumber As String
-    Private min_ErrMsg As Integer
+    Private mst_ErrMsg As String
+    Private min_ErrNumber As Integer
     Public con As SqlClient.SqlConnection
 
     Sub New(ByRef puc_ParentAddon As SBO_AddOn)
