@@ -48,9 +48,6 @@ Public Class Cfrm_DataInt_CreateFields
     ''' </summary>
     Private Function AddFields() As Boolean
 
-        Dim lRetCode As Integer
-        Dim lErrCode As Integer
-        Dim sErrMsg As String
         Dim objUserFieldsMD As SAPbobsCOM.UserFieldsMD
         Try
             PrgBar.Text = "Creating Fields....."
