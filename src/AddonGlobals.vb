@@ -1,6 +1,6 @@
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Module Module1
+Module AddonGlobals
 
     ''' <summary>
     ''' These module-level fields are shared by every screen of the add-on and keep their values
