@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports Integration_AddonBase
 
 Module SubMain
-    Private m_SBO_Purchase As SBO_AddOn
+    Private m_SBO_AddOn As SBO_AddOn
 
     <STAThread>
     Public Sub Main()
@@ -13,7 +13,7 @@ Module SubMain
         Dim bFlag As Boolean
 
         Try
-            m_SBO_Purchase = New Integration_Modules(Application.StartupPath, "Integration Addon", bFlag)
+            m_SBO_AddOn = New Integration_Modules(Application.StartupPath, "Integration Addon", bFlag)
             If bFlag Then
                 ' This runs a message loop with no form and returns only when Application.Exit is
                 ' called.
