@@ -87,7 +87,7 @@ Public Class Cfrm_ARInv
                     Case SAPbouiCOM.BoEventTypes.et_LOST_FOCUS
 
                     Case SAPbouiCOM.BoEventTypes.et_KEY_DOWN
-                        If pVal.CharPressed = "27" Then
+                        If pVal.CharPressed = System.Windows.Forms.Keys.Escape Then
                             Dim val As Integer
                             val = SBO_Application.MessageBox("Do You Want Close This Form?", , "Ok", "Cancel")
                             If val = 1 Then
