@@ -380,19 +380,19 @@ Public Class Cfrm_ARInv
         Dim authoStr As String
         Dim authoUrl As String
         Dim datavalue As String
-        Dim authourl1 As String
+        Dim loginRequestUrl As String
         Dim accessToken As String = ""
 
         ' The login URL is extended with "&username=...", so the configured URL must already
         ' contain a query string.
-        authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
+        loginRequestUrl = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
 
         Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
         ' The API user and password are joined as "user:password", UTF-8 encoded and Base64
         ' encoded, then passed to the login call.
         authoStr = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(authoCredentials))
 
-        accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        accessToken = ewbClient.GetDataFromService(authoStr, loginRequestUrl, ewayusername, ewaypassword)
         ' Whatever the login call returns is appended unchanged to the action URL.
         authoUrl = generateurl & accessToken
 
@@ -412,15 +412,15 @@ Public Class Cfrm_ARInv
         Dim authoStr As String
         Dim authoUrl As String
         Dim datavalue As String
-        Dim authourl1 As String
+        Dim loginRequestUrl As String
         Dim accessToken As String = ""
 
-        authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
+        loginRequestUrl = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
 
         Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
         authoStr = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(authoCredentials))
 
-        accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        accessToken = ewbClient.GetDataFromService(authoStr, loginRequestUrl, ewayusername, ewaypassword)
         authoUrl = Updateurl & accessToken
 
         datavalue = jsonresult("U")
@@ -431,7 +431,7 @@ Public Class Cfrm_ARInv
 
     Public Function Cancel(ByVal loginurl As String, ByVal ewayusername As String, ByVal ewaypassword As String, ByVal ewayauthousername As String, ByVal ewayauthopassword As String, ByVal Cancelurl As String) As String
         Dim Result As String
-        Dim authourl1 As String
+        Dim loginRequestUrl As String
         Dim ewbClient As EwaybillClient = Nothing
 
         ewbClient = New EwaybillClient()
@@ -441,11 +441,11 @@ Public Class Cfrm_ARInv
         Dim datavalue As String
         Dim accessToken As String = ""
 
-        authourl1 = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
+        loginRequestUrl = loginurl & "&username=" & ewayusername & "&password=" & ewaypassword
 
         Dim authoCredentials As String = ewayauthousername & ":" & ewayauthopassword
         authoStr = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(authoCredentials))
-        accessToken = ewbClient.GetDataFromService(authoStr, authourl1, ewayusername, ewaypassword)
+        accessToken = ewbClient.GetDataFromService(authoStr, loginRequestUrl, ewayusername, ewaypassword)
         authoUrl = Cancelurl & accessToken
 
         datavalue = jsonresult("C")
