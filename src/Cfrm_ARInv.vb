@@ -109,13 +109,13 @@ Public Class Cfrm_ARInv
 
                         Select Case pVal.ItemUID
                             Case "1"
-                                Dim oform1 As SAPbouiCOM.Form
+                                Dim oUDFForm As SAPbouiCOM.Form
                                 ' User-defined fields are read from the side form linked to the
                                 ' active form through UDFFormUID.
-                                oform1 = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
+                                oUDFForm = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
 
                                 Dim oEWBCombo As SAPbouiCOM.ComboBox
-                                oEWBCombo = oform1.Items.Item("U_ADFLG").Specific ''Auto Delivery Flag
+                                oEWBCombo = oUDFForm.Items.Item("U_ADFLG").Specific ''Auto Delivery Flag
                                 ' This runs for every press of button 1 in any mode, before the
                                 ' mode is checked.
                                 oEWBCombo.Select("Y", SAPbouiCOM.BoSearchKey.psk_ByValue)
@@ -165,10 +165,10 @@ Public Class Cfrm_ARInv
 
 
                                 DocNumber = FormText("8").Value.Trim
-                                Dim oform1 As SAPbouiCOM.Form
-                                oform1 = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
+                                Dim oUDFForm As SAPbouiCOM.Form
+                                oUDFForm = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
                                 Dim EWBNumber As SAPbouiCOM.EditText
-                                EWBNumber = oform1.Items.Item("U_WayBillNo").Specific
+                                EWBNumber = oUDFForm.Items.Item("U_WayBillNo").Specific
                                 Dim UpdateStatus As String = ""
 
                                 ' An update is only attempted when the invoice already holds a
@@ -186,10 +186,10 @@ Public Class Cfrm_ARInv
 
                             Case "EWAYC"
 
-                                Dim oform1 As SAPbouiCOM.Form
-                                oform1 = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
+                                Dim oUDFForm As SAPbouiCOM.Form
+                                oUDFForm = SBO_Application.Forms.Item(SBO_Application.Forms.ActiveForm.UDFFormUID)
                                 Dim EWBNumber As SAPbouiCOM.EditText
-                                EWBNumber = oform1.Items.Item("U_WayBillNo").Specific
+                                EWBNumber = oUDFForm.Items.Item("U_WayBillNo").Specific
                                 Dim UpdateStatus As String = ""
 
                                 If EWBNumber.Value <> "" Then
