@@ -17,25 +17,25 @@ Public Class Cfrm_DataInt_CreateTables
         Try
 
             ' The maximum is 200, and AddTables sets the value to 5 at most.
-            PrgBar1 = muc_ParentAddon.SBO_Application.StatusBar.CreateProgressBar("Creating Tables....", 200, False)
-            PrgBar1.Value = 0
+            PrgBar = muc_ParentAddon.SBO_Application.StatusBar.CreateProgressBar("Creating Tables....", 200, False)
+            PrgBar.Value = 0
 
             If AddTables() = False Then
-                PrgBar1.Stop()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar1)
+                PrgBar.Stop()
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar)
                 Exit Sub
             End If
 
-            PrgBar1.Stop()
+            PrgBar.Stop()
 
             muc_ParentAddon.SBO_Application.MessageBox("Tables are Added", 1, "Ok", "", "")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar1)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar)
 
         Catch ex As Exception
             muc_ParentAddon.SBO_Application.MessageBox(ex.Message, 1, "Ok", "", "")
         End Try
     End Sub
-    Private PrgBar1 As SAPbouiCOM.ProgressBar
+    Private PrgBar As SAPbouiCOM.ProgressBar
     Private Function AddTables() As Boolean
         Dim objUserTable As SAPbobsCOM.UserTablesMD
         Try
@@ -46,8 +46,8 @@ Public Class Cfrm_DataInt_CreateTables
             'Create JALBENEX_INTCONFIG
 
             If Not objUserTable.GetByKey("JALBENEX_INTCONFIG") Then
-                PrgBar1.Text = "JALBENEX_INTCONFIG"
-                PrgBar1.Value = 5
+                PrgBar.Text = "JALBENEX_INTCONFIG"
+                PrgBar.Value = 5
 
                 ' The name is given without the "@" prefix that the database puts on user tables.
                 objUserTable.TableName = "JALBENEX_INTCONFIG"

@@ -15,32 +15,32 @@ Public Class Cfrm_DataInt_CreateUDOS
     End Sub
     Public Sub Create()
         Try
-            PrgBar2 = muc_ParentAddon.SBO_Application.StatusBar.CreateProgressBar("Creating UDO's......", 200, False)
-            PrgBar2.Value = 0
+            PrgBar = muc_ParentAddon.SBO_Application.StatusBar.CreateProgressBar("Creating UDO's......", 200, False)
+            PrgBar.Value = 0
 
             ' AddUDO returns False only when an exception was caught. The exception text has
             ' already been shown, so this exits without a second message.
             If AddUDO() = False Then
-                PrgBar2.Stop()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar2)
+                PrgBar.Stop()
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar)
                 Exit Sub
             End If
-            PrgBar2.Stop()
+            PrgBar.Stop()
 
             muc_ParentAddon.SBO_Application.MessageBox("Udo's are added", 1, "Ok", "", "")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar2)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(PrgBar)
         Catch ex As Exception
             muc_ParentAddon.SBO_Application.MessageBox(ex.Message, 1, "Ok", "", "")
 
         End Try
 
     End Sub
-    Private PrgBar2 As SAPbouiCOM.ProgressBar
+    Private PrgBar As SAPbouiCOM.ProgressBar
     Private cmd As SqlClient.SqlCommand
     Private orset As SAPbobsCOM.Recordset
     Private Function AddUDO() As Boolean
         Try
-            PrgBar2.Text = "Creating UDO's....."
+            PrgBar.Text = "Creating UDO's....."
             Dim oUserObjectMD As SAPbobsCOM.UserObjectsMD
 
 
