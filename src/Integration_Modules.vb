@@ -187,7 +187,6 @@ Public Class Integration_Modules
 
             End Try
 
-
             oCreationPackage = SBO_Application.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_MenuCreationParams)
 
             oMenuItem = SBO_Application.Menus.Item("43520")
@@ -421,7 +420,6 @@ Public Class Integration_Modules
                     Next
                 End If
             Else
-
                 If col_SBOFormsOpened.Count <> 0 Then
                     For Each sboForm As SBO_Form In col_SBOFormsOpened
                         If sboForm.UniqueID = SBO_Application.Forms.ActiveForm.UniqueID Then
